@@ -1,0 +1,3 @@
+Public Interface CDSSerializedTypedValue
+  Function GetSerializedTypedValue(ByVal iViewLevel As Integer) As String
+End Interface
