@@ -13,4 +13,5 @@ Public MustInherit Class CMFDocEnumerator
     Public MustOverride Sub Reset() Implements IEnumerator.Reset
     Public MustOverride ReadOnly Property Current() As Object Implements IEnumerator.Current
     Public MustOverride ReadOnly Property ObjVersion() As MFilesAPI.ObjVer
+    Public MustOverride Function GetDocumentFilesEnumerator() As CMFDocumentFileEnumerator
 End Class

@@ -51,7 +51,7 @@ Public Class CMFDocumentFileEnumerator
       End If
     End Get
   End Property
-  Public Function GetDocumentFilesEnumerator() As CMFDocumentFileEnumerator
+  Public Overrides Function GetDocumentFilesEnumerator() As CMFDocumentFileEnumerator
     Dim cDocumentFileEnumerator As CMFDocumentFileEnumerator = New CMFDocumentFileEnumerator(m_oDocumentFiles, m_oDocumentVersionData)
 
     Return cDocumentFileEnumerator

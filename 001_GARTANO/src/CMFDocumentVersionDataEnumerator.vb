@@ -70,7 +70,7 @@ Public Class CMFDocumentVersionDataEnumerator
       Return oDocumentVersionData
     End Get
   End Property
-  Public Function GetDocumentFilesEnumerator() As CMFDocumentFileEnumerator
+  Public Overrides Function GetDocumentFilesEnumerator() As CMFDocumentFileEnumerator
     Dim oDocumentVersionData As MFilesAPI.ObjectVersion = CType(Me.Current, MFilesAPI.ObjectVersion)
     Dim cDocumentFileEnumerator As CMFDocumentFileEnumerator
 

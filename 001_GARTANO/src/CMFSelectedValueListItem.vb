@@ -20,6 +20,15 @@ Partial Public Class CMFSelectedValueListItem
         Me.New(CType(0, Integer), oTypedValue, iValueListID, bHidden)
     End Sub
 
+    ''' <summary>
+    ''' Reads row iRow of a lookup value: item ID, display name, target version and deleted flag.
+    ''' </summary>
+    Public Sub New(ByVal iRow As Integer, ByRef oTypedValue As TypedValue, _
+        ByVal iValueListID As Integer, _
+        ByVal bHidden As Boolean)
+        Me.New(CInt(oTypedValue.Value(iRow, 0)), CStr(oTypedValue.Value(iRow, 1)), CInt(oTypedValue.Value(iRow, 2)), CBool(oTypedValue.Value(iRow, 3)), iValueListID, bHidden)
+    End Sub
+
     Public Sub New(ByVal lValueListItemID As Integer, ByVal szDisplayName As String, _
         ByVal lTargetVersion As Integer, _
         ByVal bDeleted As Boolean, _

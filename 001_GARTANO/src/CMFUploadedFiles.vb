@@ -226,6 +226,12 @@ Public Class CMFUploadedFiles
         End Get
     End Property
 
+    Public ReadOnly Property Item(ByVal index As Integer) As CMFUploadedFile
+        Get
+            Return Files(index)
+        End Get
+    End Property
+
     ''' <summary>
     ''' Returns the collection of fileversions that need to be deleted when the containing object is checked in.
     ''' </summary>
