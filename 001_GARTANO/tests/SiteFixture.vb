@@ -49,19 +49,25 @@ Public Class SiteFixture
         Loop
     End Sub
 
-    ''' <summary>Writes the site key (HKLM\...\GARTANO\Sites\&lt;site&gt;) into the instance's own Mono registry.</summary>
-    Private Sub WriteSiteKey(values As IDictionary(Of String, Object))
-        Dim keyDir As String = Path.Combine(RunDir, "registry/LocalMachine/software/motive/m-files/9.0/server/gartano/sites/" & SiteKeyName)
+    ''' <summary>Writes the site key (HKLM\...\GARTANO\Sites\&lt;site&gt;) into the instance's own Mono registry;
+    ''' a value that is itself a dictionary becomes a subkey.</summary>
+    Private Sub WriteSiteKey(values As IDictionary(Of String, Object), Optional keyDir As String = Nothing)
+        If keyDir Is Nothing Then keyDir = Path.Combine(RunDir, "registry/LocalMachine/software/motive/m-files/9.0/server/gartano/sites/" & SiteKeyName)
         Directory.CreateDirectory(keyDir)
         Dim xml As New StringBuilder("<values>")
         For Each pair In values
+            If TypeOf pair.Value Is IDictionary(Of String, Object) Then
+                WriteSiteKey(CType(pair.Value, IDictionary(Of String, Object)), Path.Combine(keyDir, pair.Key.ToLower()))
+                Continue For
+            End If
             Dim kind As String = If(TypeOf pair.Value Is Integer, "int", "string")
             xml.Append("<value name=""" & pair.Key & """ type=""" & kind & """>" & WebUtility.HtmlEncode(CStr(pair.Value)) & "</value>")
         Next
         File.WriteAllText(Path.Combine(keyDir, "values.xml"), xml.Append("</values>").ToString())
     End Sub
 
-    ''' <summary>The site identification the site computes under fastcgi-mono-server (Helper.GetSiteIdentification).</summary>
+    ''' <summary>The site identification that Helper.GetSiteIdentification computes under fastcgi-mono-server:
+    ''' the server gives neither INSTANCE_ID nor PATH_INFO, so the site key is Sites itself.</summary>
     Public Const SiteKeyName As String = ""
 
     Public Function NewSession() As WebSession

@@ -72,7 +72,7 @@ namespace DrameTec.Calendar
 		private void LoadViewState()
 		{
 			if (ViewState["CalendarItems"] == null ||
-				_SpecialDates != null)
+				SpecialDates.Count > 0)
 				return;
 
 
