@@ -21,7 +21,7 @@ Public Class SiteFixture
     End Sub
 
     ''' <param name="registryValues">values of the site's registry key (Nothing: no key)</param>
-    Public Sub New(registryValues As IDictionary(Of String, Object))
+    Friend Sub New(registryValues As IDictionary(Of String, Object))
         RunDir = Path.Combine(Path.GetTempPath(), "gartano-test-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(RunDir)
         If registryValues IsNot Nothing Then WriteSiteKey(registryValues)
@@ -128,7 +128,7 @@ Partial Public Class WebSession
         Dim form As Match = Regex.Match(page.Body, "<form\b([^>]*)>(.*?)</form>", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
         Dim action As String = Attr(form.Groups(1).Value, "action")
         Dim values As New Dictionary(Of String, String)
-        For Each tag As Match In Regex.Matches(form.Groups(2).Value, "<(input|select|textarea)\b([^>]*)>(.*?(?=</select>|</textarea>))?", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
+        For Each tag As Match In Regex.Matches(form.Groups(2).Value, "<(input|select|textarea)\b([^>]*)>((?<=<(?:select|textarea)\b[^>]*>).*?(?=</select>|</textarea>))?", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
             Dim attrs As String = tag.Groups(2).Value
             Dim name As String = Attr(attrs, "name")
             If name Is Nothing Then Continue For
