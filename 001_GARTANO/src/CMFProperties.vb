@@ -886,7 +886,7 @@ Public Class CMFProperties
     End Function
 
     Public Sub SetSingleFile(ByVal bSingleFile As Boolean)
-        GetProperty(MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefSingleFileObject).SetValue(bSingleFile)
+        GetProperty(MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefSingleFileObject).SetValue(If(bSingleFile, 1, 0))
     End Sub
 
     Public Function IsObjectTypeDocument() As Boolean

@@ -113,7 +113,7 @@ Public MustInherit Class CMFPropertyLookupBase
         If iOwningID <> -1 Then
             objPropOwner = m_oOwner.GetProperty(iOwningID)
 
-            If Not IsNothing(objPropOwner) Then
+            If Not IsNothing(objPropOwner) AndAlso Not IsNothing(objPropOwner.GetValue) Then
                 arrOwnerItems = objPropOwner.GetValue
                 Me.SetOwnerItems(arrOwnerItems)
             End If
@@ -214,7 +214,7 @@ Public MustInherit Class CMFPropertyLookupBase
         Dim lIDX As Integer = 0
         Dim oTmpItem As CMFSelectedValueListItem
 
-        If bCanEdit Then
+        If bCanEdit AndAlso Not IsNothing(Value) Then
             For lIDX = 0 To UBound(Value)
                 If Not IsNothing(Value(lIDX)) Then
                     oTmpItem = Value(lIDX)

@@ -71,7 +71,7 @@ Public Class docprops
 
 
             oObjVer = New MFilesAPI.ObjVer
-            oObjVer.Unserialize(Helper.UnserializeByteArray(Request.QueryString("objver")))
+            oObjVer.Unserialize(Helper.UnserializeByteArray((Request.QueryString("objver"))))
 
             version = oObjVer
 

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="objecttypeicon.aspx.vb" Inherits="GARTANO.objecttypeicon" %>

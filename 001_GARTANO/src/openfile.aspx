@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="open.aspx.vb" Inherits="GARTANO.openfile" %>

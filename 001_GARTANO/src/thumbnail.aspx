@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="thumbnail.aspx.vb" Inherits="GARTANO.thumbnail" %>
