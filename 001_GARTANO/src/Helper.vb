@@ -441,7 +441,7 @@ End Enum
         For i = 0 To UBound(arrFileNames)
             Dim sz As String = arrFileNames(i)
             Dim iIndex As Integer
-            iIndex = InStrRev(sz, "\")
+            iIndex = Math.Max(InStrRev(sz, "\"), InStrRev(sz, "/"))
             If iIndex <> 0 Then
                 sz = Mid(sz, iIndex + 1)
                 iIndex = InStrRev(sz, ".")
