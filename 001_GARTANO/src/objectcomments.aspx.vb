@@ -58,7 +58,7 @@ Public Class objectcomments
 
         Dim oVault As Vault = DirectCast(Session.Item("oVault"), MFilesAPI.Vault)
         ' The object version arrives serialized in the "objver" query string value.
-        m_oObjVer.Unserialize(UnserializeByteArray(Request.QueryString.Item("objver")))
+        m_oObjVer.Unserialize(UnserializeByteArray((Request.QueryString.Item("objver"))))
         Dim oObjVerInfo As ObjectVersion = oVault.ObjectOperations.GetObjectInfo(m_oObjVer, False, False)
 
         resDialogTitle = resDialogTitle & " - " & oObjVerInfo.Title

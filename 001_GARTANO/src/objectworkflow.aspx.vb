@@ -65,7 +65,7 @@ Public Class objectworkflow
         Dim oVault As MFilesAPI.Vault = Session("oVault")
         ' Rebuilt from the query string on every request, postbacks included, because
         ' btnSubmit_Click uses it as the version to change.
-        m_oObjVer.Unserialize(Helper.UnserializeByteArray(Request.QueryString("objver")))
+        m_oObjVer.Unserialize(Helper.UnserializeByteArray((Request.QueryString("objver"))))
 
         Dim oObjVers As MFilesAPI.ObjectVersion = oVault.ObjectOperations.GetObjectInfo(m_oObjVer, False, False)
         Me.resDialogTitle = Me.resDialogTitle & " - " & oObjVers.Title
