@@ -182,7 +182,8 @@ Public Class CMFListingConditionPropertyFolders
     Public Overrides Function GetListing(ByRef oVault As MFilesAPI.Vault, ByRef bMoreResultsAvailable As Boolean) As CMFListing
         ' m_iLevel must be a valid index into the view's levels.
         Dim oLevel As MFilesAPI.ExpressionEx = m_view.Levels(m_iLevel)
-        Dim oFolderNameListing As MFilesAPI.FolderNameListing = Nothing
+        Dim oFolderNameListing As MFilesAPI.FolderNameListing = FolderNameHelper.GetFolderNameListing(m_view, m_iLevel, oVault, Me)
+        oFolderNameListing.SortWithExpression(oLevel.Expression)
         Return New CMFPropertyFolderListing(Me, oFolderNameListing, oLevel.Expression)
     End Function
 

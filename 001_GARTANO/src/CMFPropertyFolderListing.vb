@@ -20,7 +20,7 @@ Public Class CMFPropertyFolderListing
     Public Overrides Function PrintListing(ByVal eViewMode As enumViewMode) As String
         Dim szRet, szJavas As String
         szJavas = ""
-        szRet = ""
+        szRet = PrintNormalViewListing(GetJavaScriptVariables())
         PrintListing = szRet & szJavas
     End Function
     Private Function PrintNormalViewListing(ByRef szJavas As String) As String

@@ -160,14 +160,14 @@ Friend Module FolderNameHelper
                 oSearchConditions.Add(-1, oCondition)
             Next
 
-            oFinalLevelResultConditions = GetFinalFolderLevelResultConditions(dicTypedValues, view.Levels, iLevel)
-
-            For Each oCondition In oFinalLevelResultConditions
-                oSearchConditions.Add(-1, oCondition)
-            Next
-
             oCurrentView = oNewView
         End While
+
+        oFinalLevelResultConditions = GetFinalFolderLevelResultConditions(dicTypedValues, view.Levels, iLevel)
+
+        For Each oCondition In oFinalLevelResultConditions
+            oSearchConditions.Add(-1, oCondition)
+        Next
 
         Return oSearchConditions
 
