@@ -2,7 +2,7 @@
 # Serves the built site (001_GARTANO/src) at / and the calendar example at /calendar/ on
 # 127.0.0.1:<port>: nginx in front of fastcgi-mono-server4. Usage: scripts/serve.sh [port] [run folder]
 # Runs in the foreground until stopped; the run folder holds sockets, logs and temp files.
-port=${1:-8080}
+port=${1:-${PORT:-8080}}
 run=${2:-$(mktemp -d)}
 root=$(cd "$(dirname "$0")/.." && pwd)
 site=$root/001_GARTANO/src
