@@ -1,5 +1,6 @@
-#!/bin/sh
+#!/bin/bash
 # Builds everything and runs the tests of both parts; ends with the line "N passed, N failed".
+set -o pipefail
 root=$(cd "$(dirname "$0")" && pwd)
 cd "$root"
 ./build.sh || exit 1

@@ -6,7 +6,7 @@
     <link rel="stylesheet" type="text/css" href="gartano.css">
     <script type="text/javascript" src="gartano.js"></script>
     <script type="text/javascript">
-        // Which item fits the selected row r of the listing frame l (see /work/brief/frames.txt).
+        // Which item fits the selected row r of the listing frame l.
         function MFIsObj(l, r) { return l.arrIsFile[r] == 0 || l.arrIsSFD[r] == 1; }
         function MFIsFileRow(l, r) { return l.arrFileIDs[r] != null; }
         function MFMine(l, r) { return l.arrIsCheckedOutToMe[r] == 1; }

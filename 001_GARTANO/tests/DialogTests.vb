@@ -12,10 +12,7 @@ Public Class DialogTests
 
     ''' <summary>The serialized version (arrObjVers) of the document with this id, as the listing of a quick search gives it.</summary>
     Private Shared Function ObjVerOf(s As WebSession, title As String, id As Integer) As String
-        Dim listing As Page = s.Post("doclisting.aspx", New Dictionary(Of String, String) From {{"quicksearch", title}, {"searchin", "metadata"}})
-        Dim row As Match = Regex.Match(listing.Body, "arrObjVers\[(\d+)\]=""(\d+)"";arrObjIDs\[\1\]=""" & id & """;.*?arrObjTypes\[\1\]=0;")
-        Assert.True(row.Success, "no row for " & title)
-        Return row.Groups(2).Value
+        Return ListingRows(s.Post("doclisting.aspx", Fields("quicksearch", title, "searchin", "metadata")).Body).First(Function(r) r("ObjIDs") = CStr(id) AndAlso r("ObjTypes") = "0")("ObjVers")
     End Function
 
     Private Shared Function ClosesItself(p As Page) As Boolean
@@ -24,8 +21,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub CommentIsAddedAndShownInTheHistory()
-        Dim s As WebSession = site.NewSession()
-        s.SignIn("alice", "alice", GlobalTests.SampleVault)
+        Dim s As WebSession = site.SignedIn()
         Dim p As Page = s.GetPage("objectcomments.aspx?objver=" & ObjVerOf(s, "Company logo", 4))
         Assert.Contains("Company logo</title>", p.Body)
         Assert.False(ClosesItself(p))
@@ -43,8 +39,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub WorkflowStateChangesWithAComment()
-        Dim s As WebSession = site.NewSession()
-        s.SignIn("alice", "alice", GlobalTests.SampleVault)
+        Dim s As WebSession = site.SignedIn()
         Dim p As Page = s.GetPage("objectworkflow.aspx?objver=" & ObjVerOf(s, "Meeting minutes March", 3))
         Assert.Contains("<option selected=""selected"" value=""2"">Document review</option>", p.Body)
         ' Choosing another workflow posts back and lists its states.
@@ -59,8 +54,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub UserListsShowTheGivenUsersAndOfferTheOthers()
-        Dim s As WebSession = site.NewSession()
-        s.SignIn("alice", "alice", GlobalTests.SampleVault)
+        Dim s As WebSession = site.SignedIn()
         Dim p As String = s.GetPage("objectmonitoring.aspx?monitoring=1:3").Body
         Assert.Contains("<option value=""1"">Alice Anderson</option><option value=""3"">Carol Clark</option></select>", p)
         Assert.DoesNotContain("Bob Baker", p)

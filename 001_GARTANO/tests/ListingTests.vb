@@ -9,18 +9,8 @@ Public Class ListingTests
         Me.site = site
     End Sub
 
-    Private Function SignedIn(Optional vault As String = GlobalTests.SampleVault) As WebSession
-        Dim s As WebSession = site.NewSession()
-        s.SignIn("alice", "alice", vault)
-        Return s
-    End Function
-
     Private Shared Function Post(s As WebSession, url As String, ParamArray pairs As String()) As String
-        Dim fields As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            fields(pairs(i)) = pairs(i + 1)
-        Next
-        Return s.Post(url, fields).Body
+        Return s.Post(url, Fields(pairs)).Body
     End Function
 
     Private Shared Function Search(s As WebSession, text As String, Optional searchIn As String = "metadata") As String
@@ -51,19 +41,20 @@ Public Class ListingTests
 
     <Fact>
     Public Sub ListingViewShowsItsObjects()
-        Dim body As String = Post(SignedIn(), "doclisting.aspx", "view", "102", "level", "0")
+        Dim body As String = Post(site.SignedIn(), "doclisting.aspx", "view", "102", "level", "0")
         Assert.Contains("Sales contract Acme.pdf", Names(body))
         Assert.DoesNotContain("Project plan.txt", Names(body))
     End Sub
 
     <Fact>
     Public Sub GroupingViewGivesFoldersThenTheObjectsOfTheChosenValues()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Assert.Contains("Globex Ltd", Names(Post(s, "doclisting.aspx", "view", "101", "level", "0")))
         Dim customers As String = Post(s, "explore.aspx", "view", "101", "level", "0", "nodeid", "n1")
         Dim acme As String = TreeValue(customers, "Acme Corporation")
         Dim types As String() = Names(Post(s, "doclisting.aspx", "view", "101", "level", "1", "hidtv1", acme))
         Assert.Contains("Contract", types)
+        Assert.Equal(types.OrderBy(Function(n) n, StringComparer.OrdinalIgnoreCase), types)
         Assert.DoesNotContain("Image", types)
         Dim globex As String = TreeValue(customers, "Globex Ltd")
         Dim minutes As String = TreeValue(Post(s, "explore.aspx", "view", "101", "level", "1", "nodeid", "n2", "tv1", globex), "Minutes")
@@ -74,7 +65,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub TraditionalFolderListsItsContents()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Dim tree As String = s.GetPage("explore.aspx").Body
         Assert.Contains("Company logo.png", Names(Post(s, "doclisting.aspx", "view", "-1", "level", "0", "hidtv0", TreeValue(tree, "Archive"))))
         Assert.Contains("No results to display.", Post(s, "doclisting.aspx", "view", "-1", "level", "0", "hidtv0", TreeValue(tree, "Projects")))
@@ -82,7 +73,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub QuickSearchFindsInMetadataOrFileContents()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Assert.Contains("Globex Ltd", Names(Search(s, "Globex")))
         Assert.Contains("Project plan.txt", Names(Search(s, "kickoff", "filecontents")))
         Assert.Contains("Project plan.txt", Names(Search(s, "kickoff", "both")))
@@ -92,7 +83,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub ListingsOfOneObject()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Dim contract As String = Row(Search(s, "Sales contract Acme"), "Sales contract Acme.pdf")("ObjVers")
         Dim history As String = s.GetPage("doclisting.aspx?listing=history&objver=" & contract).Body
         Assert.Equal({"3", "2", "1"}, Regex.Matches(history, "text-align:center;'>(\d+)</td>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).Reverse().Take(3).Reverse())
@@ -111,7 +102,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub CheckOutThenUndoCheckOut()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Dim body As String = Operate(s, "checkout", Row(Search(s, "Project plan"), "Project plan.txt"))
         Assert.Equal("1", Row(body, "Project plan.txt")("IsCheckedOutToMe"))
         Assert.Contains("<font color='green'>Checked out", body)
@@ -121,7 +112,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub DeleteObject()
-        Dim s As WebSession = SignedIn(GlobalTests.ArchiveVault)
+        Dim s As WebSession = site.SignedIn(GlobalTests.ArchiveVault)
         Dim folder As String = TreeValue(s.GetPage("explore.aspx").Body, "Old projects")
         Dim body As String = Post(s, "doclisting.aspx", "view", "-1", "level", "0", "hidtv0", folder)
         body = Operate(s, "delete", Row(body, "Annual report 2019.txt"))
@@ -131,7 +122,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub RenameFile()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Dim body As String = Operate(s, "checkout", Row(Search(s, "Project plan"), "Project plan.txt"))
         body = Operate(s, "renamefile", Row(body, "Project plan.txt"), "Plan renamed.txt")
         Assert.Contains("Plan renamed.txt", Names(Search(s, "Plan renamed")))
@@ -141,7 +132,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub DeleteFile()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Dim body As String = Operate(s, "checkout", Row(Search(s, "Meeting minutes March"), "Meeting minutes March"))
         body = Operate(s, "deletefile", Row(body, "Attendees.htm"))
         Assert.Contains("Minutes.txt", Names(body))
@@ -151,7 +142,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub ConvertSingleFileToMultiFileAndBack()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Dim body As String = Operate(s, "checkout", Row(Search(s, "Project plan"), "Project plan.txt"))
         body = Operate(s, "convertmfd", Row(body, "Project plan.txt"))
         Assert.Equal("0", Row(body, "Project plan")("IsSFD"))
@@ -163,7 +154,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub SortingFlipsTheDirectionAndMarksTheColumn()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Post(s, "doclisting.aspx", "view", "105", "level", "0")
         Dim body As String = s.GetPage("doclisting.aspx?sortcolumn=0&sort=descending").Body
         Assert.Equal(Names(body).OrderByDescending(Function(n) n, StringComparer.OrdinalIgnoreCase), Names(body))
@@ -175,7 +166,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub BackPopsOneConditionAndRefreshKeepsIt()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Dim contact As String = Row(Post(s, "doclisting.aspx", "view", "105", "level", "0"), "John Smith")("ObjVers")
         s.GetPage("doclisting.aspx?listing=history&objver=" & contact)
         Assert.Contains("Acme Corporation", Names(s.GetPage("doclisting.aspx?listing=relationships&objver=" & contact).Body))
@@ -190,7 +181,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub QuickSearchWithinFolderKeepsTheFolderConditions()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Dim acme As String = TreeValue(Post(s, "explore.aspx", "view", "101", "level", "0", "nodeid", "n1"), "Acme Corporation")
         Post(s, "doclisting.aspx", "view", "101", "level", "1", "hidtv1", acme)
         Dim found As String() = Names(Post(s, "doclisting.aspx", "quicksearch", "a", "searchin", "metadata", "withinfolder", "1"))
@@ -201,7 +192,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub ObjectChangedThroughSearchListingStaysInIt()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Operate(s, "renamefile", Row(Search(s, "Meeting agenda"), "Meeting agenda.txt"), "Agenda renamed.txt")
         Assert.Contains("Agenda renamed.txt", Names(s.GetPage("doclisting.aspx").Body))
         Assert.DoesNotContain("Agenda renamed.txt", Names(Search(s, "Meeting agenda")))
@@ -210,7 +201,7 @@ Public Class ListingTests
 
     <Fact>
     Public Sub ThumbnailsModePrintsTheThumbnailTable()
-        Dim s As WebSession = SignedIn()
+        Dim s As WebSession = site.SignedIn()
         Post(s, "doclisting.aspx", "view", "102", "level", "0")
         Dim body As String = s.GetPage("doclisting.aspx?viewmode=2").Body
         Assert.Contains("<img width='128px' height='128px' src='thumbnail.aspx?objtype=0&docid=2", body)

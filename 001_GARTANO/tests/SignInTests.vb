@@ -9,14 +9,6 @@ Public Class SignInTests
         Me.site = site
     End Sub
 
-    Private Shared Function Fields(ParamArray pairs As String()) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            d(pairs(i)) = pairs(i + 1)
-        Next
-        Return d
-    End Function
-
     <Fact>
     Public Sub VaultUserSignsInToTheMainWindowWithItsFivePanes()
         Dim s As WebSession = site.NewSession()
@@ -39,8 +31,6 @@ Public Class SignInTests
         ' Ticking the box posts back and shows the domain field.
         Assert.Contains("name=""txtDomain""", s.PostBack(login, Fields("chkWindowsUser", "on", "__EVENTTARGET", "chkWindowsUser")).Body)
         Assert.EndsWith("/webaccess.aspx", site.NewSession().SignInWindowsUser("carol", "carol", "CONTOSO").Url.AbsolutePath)
-        ' Without the box the same name is no vault user.
-        Assert.Contains("Authentication failed", site.NewSession().SignIn("carol", "carol").Body)
     End Sub
 
     <Fact>

@@ -74,6 +74,13 @@ Public Class SiteFixture
         Return New WebSession(BaseUrl)
     End Function
 
+    ''' <summary>A new session signed in as the sample vault user.</summary>
+    Public Function SignedIn(Optional vault As String = GlobalTests.SampleVault) As WebSession
+        Dim s As WebSession = NewSession()
+        s.SignIn("alice", "alice", vault)
+        Return s
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Dim pids As String = Path.Combine(RunDir, "pids")
         If File.Exists(pids) Then Process.Start("/bin/kill", File.ReadAllText(pids).Trim()).WaitForExit()
@@ -87,6 +94,28 @@ Public Class SiteFixture
         Return dir
     End Function
 End Class
+
+''' <summary>Form fields and listing rows for the tests.</summary>
+Public Module Forms
+    Public Function Fields(ParamArray pairs As String()) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            d(pairs(i)) = pairs(i + 1)
+        Next
+        Return d
+    End Function
+
+    ''' <summary>The rows of a listing page: its script values (arrObjVers, arrFileIDs, ...) by row, keyed without "arr".</summary>
+    Public Function ListingRows(body As String) As List(Of Dictionary(Of String, String))
+        Dim rows As New SortedDictionary(Of Integer, Dictionary(Of String, String))
+        For Each m As Match In Regex.Matches(body, "arr(\w+)\[(\d+)\]=""?([^;""]*)""?;")
+            Dim row As Integer = CInt(m.Groups(2).Value)
+            If Not rows.ContainsKey(row) Then rows(row) = New Dictionary(Of String, String)
+            rows(row)(m.Groups(1).Value) = m.Groups(3).Value
+        Next
+        Return rows.Values.ToList()
+    End Function
+End Module
 
 <CollectionDefinition("site")>
 Public Class SiteCollection

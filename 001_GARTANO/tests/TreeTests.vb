@@ -9,12 +9,6 @@ Public Class TreeTests
         Me.site = site
     End Sub
 
-    Private Function SignedIn(vault As String) As WebSession
-        Dim s As WebSession = site.NewSession()
-        s.SignIn("alice", "alice", vault)
-        Return s
-    End Function
-
     ''' <summary>Posts the body the tree's script sends when node n&lt;id&gt; is expanded.</summary>
     Private Shared Function Expand(s As WebSession, tree As String, id As String, Optional tv As Dictionary(Of String, String) = Nothing) As String
         Dim body As New Dictionary(Of String, String) From {{"view", Hidden(tree, id, "view")}, {"level", Hidden(tree, id, "level")}, {"nodeid", "n" & id}}
@@ -59,7 +53,7 @@ Public Class TreeTests
 
     <Fact>
     Public Sub FolderViewAndTraditionalFolderExpandToTheirChildren()
-        Dim s As WebSession = SignedIn(GlobalTests.SampleVault)
+        Dim s As WebSession = site.SignedIn(GlobalTests.SampleVault)
         Dim tree As String = s.GetPage("explore.aspx").Body
         Dim folderView As String = NodeOf(tree, "Customers and contacts")
         Dim views As String = Expand(s, tree, folderView)
@@ -74,7 +68,7 @@ Public Class TreeTests
 
     <Fact>
     Public Sub GroupingViewExpandsLevelByLevel()
-        Dim s As WebSession = SignedIn(GlobalTests.SampleVault)
+        Dim s As WebSession = site.SignedIn(GlobalTests.SampleVault)
         Dim tree As String = s.GetPage("explore.aspx").Body
         Dim customers As String = Expand(s, tree, NodeOf(tree, "Documents by customer and type"))
         Assert.Equal({"Acme Corporation", "Globex Ltd"}, Regex.Matches(customers, "<nobr>([^<]*)</nobr>").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
@@ -88,7 +82,7 @@ Public Class TreeTests
 
     <Fact>
     Public Sub LevelWithoutValuesSaysNoResults()
-        Dim s As WebSession = SignedIn(GlobalTests.ArchiveVault)
+        Dim s As WebSession = site.SignedIn(GlobalTests.ArchiveVault)
         Dim tree As String = s.GetPage("explore.aspx").Body
         Assert.Contains("No results to display.", Expand(s, tree, NodeOf(tree, "Documents by customer and type")))
     End Sub

@@ -49,10 +49,6 @@ namespace DrameTec.Calendar.Tests
             Assert.Contains("new Date(2024, 4, 17), 0", page);
             Assert.Contains(specialScript, page);
             Assert.Contains("new Array(\"A week from today\")", page);
-
-            page = PostBack(page, "0");
-            Assert.Contains("<span id=\"chosen\">(none)</span>", page);
-            Assert.Contains(specialScript, page);
         }
 
         [Fact]

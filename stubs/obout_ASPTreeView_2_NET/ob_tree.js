@@ -1,4 +1,4 @@
-/* Stand-in for the third-party tree view's client script (obout ASPTreeView): expands and
+/* Stand-in for the third-party tree view's client script: expands and
    collapses the nodes rendered by obout_ASPTreeView_2_NET.Tree and loads a node's children on
    demand by POSTing view, level, nodeid and tv<k> (read from the hid_<node>_* inputs of the node
    and its ancestors) to the node's sub-tree page, then inserts the returned fragment. */
