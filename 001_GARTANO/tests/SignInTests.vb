@@ -85,8 +85,7 @@ Public Class SignInTests
 
     <Fact>
     Public Sub TaskPaneOffersNewObjectsOnlyToUsersWhoMayAdd()
-        Dim s As WebSession = site.NewSession()
-        s.SignIn("alice", "alice", GlobalTests.SampleVault)
+        Dim s As WebSession = site.SignedIn()
         Dim pane As String = s.GetPage("taskpane.aspx").Body
         Assert.Equal({"0, 1", "101, 0", "102, 0"}, Regex.Matches(pane, "MFNewObject\((\d+, \d) \)").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
         Assert.Contains("id=""mi_checkout""", pane)
@@ -97,8 +96,7 @@ Public Class SignInTests
 
     <Fact>
     Public Sub SearchPaneRendersItsOptions()
-        Dim s As WebSession = site.NewSession()
-        s.SignIn("alice", "alice", GlobalTests.SampleVault)
+        Dim s As WebSession = site.SignedIn()
         Dim pane As String = s.GetPage("searchpane.aspx").Body
         Assert.Contains("action=""doclisting.aspx"" target=""listing""", pane)
         For Each expected In {"name=""quicksearch""", "value=""metadata"" checked", "value=""filecontents""", "value=""both""", "name=""withinfolder"""}
