@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="editdocprops.aspx.vb" Inherits="GARTANO.editdocprops" %>
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="editdocprops.aspx.vb" Inherits="GARTANO.editdocprops" ValidateRequest="false" %>
 <!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
 <html>
 <head>

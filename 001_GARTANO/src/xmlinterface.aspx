@@ -1,1 +1,1 @@
-<%@ Page Language="vb" AutoEventWireup="false" Codebehind="xmlinterface.aspx.vb" Inherits="GARTANO.xmlinterface" %>
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="xmlinterface.aspx.vb" Inherits="GARTANO.xmlinterface" ValidateRequest="false" %>

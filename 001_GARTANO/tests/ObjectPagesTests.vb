@@ -52,6 +52,8 @@ Public Class ObjectPagesTests
         Dim props As String = s.GetPage("docprops.aspx?objver=" & rows(0)("ObjVers")).Body
         Assert.Contains("<br>Contract&nbsp;", props)
         Assert.Contains(">Globex Ltd<", props)
+        ' The automatic number's read-only box posts "<automatic>" back; the saved object has its number.
+        Assert.Matches("Contract number:&nbsp;&nbsp;&nbsp;</nobr></td><td[^>]*>\d+<", props)
     End Sub
 
     <Fact>

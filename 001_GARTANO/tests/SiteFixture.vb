@@ -157,7 +157,7 @@ Partial Public Class WebSession
         Dim form As Match = Regex.Match(page.Body, "<form\b([^>]*)>(.*?)</form>", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
         Dim action As String = Attr(form.Groups(1).Value, "action")
         Dim values As New Dictionary(Of String, String)
-        For Each tag As Match In Regex.Matches(form.Groups(2).Value, "<(input|select|textarea)\b([^>]*)>((?<=<(?:select|textarea)\b[^>]*>).*?(?=</select>|</textarea>))?", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
+        For Each tag As Match In Regex.Matches(form.Groups(2).Value, "<(input|select|textarea)\b((?:""[^""]*""|'[^']*'|[^>""'])*)>((?<=<(?:select|textarea)\b[^>]*>).*?(?=</select>|</textarea>))?", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
             Dim attrs As String = tag.Groups(2).Value
             Dim name As String = Attr(attrs, "name")
             If name Is Nothing Then Continue For
