@@ -16,6 +16,7 @@ Public MustInherit Class CMFListingCondition
         eooAssignment = 5
         eooComment = 6
         eooModifyFiles = 7
+        eooDelete = 8
     End Enum
 
     Private m_bDescending As Boolean = False
@@ -305,6 +306,8 @@ Public Class CMFListingConditionQuickSearch
         If AddAdditionalObject(eObjOperation) And Not m_dicAdditionalObjects.ContainsKey(ovAfterOperation.ObjVer.ObjID) Then
             m_dicAdditionalObjects.Add(ovAfterOperation.ObjVer.ObjID, ovAfterOperation)
         End If
+        ' A deleted object is no longer listed, though it was remembered.
+        If eObjOperation = enumObjectOperation.eooDelete Then m_dicAdditionalObjects.Remove(ovAfterOperation.ObjVer.ObjID)
     End Sub
 
     ''' <summary>
@@ -323,8 +326,8 @@ Public Class CMFListingConditionQuickSearch
     End Function
 
     ''' <summary>
-    ''' Every enumObjectOperation value is listed, so any reported operation marks the object to be
-    ''' kept in the results.
+    ''' Every enumObjectOperation value but a delete is listed, so any other reported operation marks
+    ''' the object to be kept in the results.
     ''' </summary>
     Private Function AddAdditionalObject(ByVal eObjOperation As CMFListingCondition.enumObjectOperation) As Boolean
         Dim bAdd As Boolean = False

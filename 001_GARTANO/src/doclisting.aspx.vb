@@ -167,7 +167,9 @@ Partial Public Class doclisting
             Case "undocheckout"
                 oVault.ObjectOperations.UndoCheckout(oObjVer)
             Case "delete"
+                Dim oDeleted As MFilesAPI.ObjectVersion = oVault.ObjectOperations.GetObjectInfo(oObjVer, True, False)
                 oVault.ObjectOperations.RemoveObject(oObjVer.ObjID)
+                oCondition.OnAfterObjectOperation(CMFListingCondition.enumObjectOperation.eooDelete, oDeleted)
                 m_bClearProperties = True
             Case "renamefile", "deletefile"
                 If szOperation = "renamefile" Then

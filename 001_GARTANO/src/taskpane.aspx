@@ -10,6 +10,8 @@
         function MFIsObj(l, r) { return l.arrIsFile[r] == 0 || l.arrIsSFD[r] == 1; }
         function MFIsFileRow(l, r) { return l.arrFileIDs[r] != null; }
         function MFMine(l, r) { return l.arrIsCheckedOutToMe[r] == 1; }
+        // The number of file rows that follow the object row r of a multi-file document.
+        function MFFileCount(l, r) { var n = 0; while (l.arrObjVers[r + n + 1] == l.arrObjVers[r] && l.arrIsFile[r + n + 1] == 1) n++; return n; }
         var g_rules = {
             open: function (l, r) { return MFIsFileRow(l, r); },
             editproperties: MFIsObj, comment: MFIsObj, workflow: MFIsObj, history: MFIsObj,
@@ -23,7 +25,7 @@
             deletefile: function (l, r) { return l.arrIsFile[r] == 1 && l.arrIsSFD[r] == 0 && MFMine(l, r); },
             addfile: function (l, r) { return MFIsObj(l, r) && l.arrCanHaveFiles[r] == 1 && MFMine(l, r); },
             modifyfiles: function (l, r) { return MFIsObj(l, r) && l.arrCanHaveFiles[r] == 1 && MFMine(l, r); },
-            convertsfd: function (l, r) { return l.arrIsFile[r] == 0 && l.arrCanHaveFiles[r] == 1 && l.arrIsSFD[r] == 0 && MFMine(l, r); },
+            convertsfd: function (l, r) { return l.arrIsFile[r] == 0 && l.arrCanHaveFiles[r] == 1 && l.arrIsSFD[r] == 0 && MFMine(l, r) && MFFileCount(l, r) == 1; },
             convertmfd: function (l, r) { return l.arrIsSFD[r] == 1 && MFMine(l, r); },
             'delete': function (l, r) { return MFIsObj(l, r) && l.arrIsLatest[r] == 1 && l.arrIsCheckedOutToOther[r] == 0; }
         };

@@ -121,6 +121,17 @@ Public Class ListingTests
     End Sub
 
     <Fact>
+    Public Sub DeleteFromSearchListingAfterCheckOut()
+        Dim s As WebSession = site.SignedIn()
+        Dim title As String = "Deleted " & Guid.NewGuid().ToString("N")
+        Dim p As Page = s.GetPage("editdocprops.aspx?objecttypeid=101")
+        s.PostBack(p, Fields(Regex.Match(p.Body, "name=""(\d+_prop_0)""").Groups(1).Value, title, "dd_named_acl", "1", "button_ok", "OK"))
+        Dim body As String = Operate(s, "checkout", Row(Search(s, title), title))
+        body = Operate(s, "undocheckout", Row(body, title))
+        Assert.DoesNotContain(title, Names(Operate(s, "delete", Row(body, title))))
+    End Sub
+
+    <Fact>
     Public Sub RenameFile()
         Dim s As WebSession = site.SignedIn()
         Dim body As String = Operate(s, "checkout", Row(Search(s, "Project plan"), "Project plan.txt"))
@@ -150,6 +161,16 @@ Public Class ListingTests
         body = Operate(s, "convertsfd", Row(body, "Project plan"))
         Assert.Equal("1", Row(body, "Project plan.txt")("IsSFD"))
         Operate(s, "undocheckout", Row(body, "Project plan.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertToSingleFileRefusedWithTwoFiles()
+        Dim s As WebSession = site.SignedIn()
+        Dim body As String = Operate(s, "checkout", Row(Search(s, "Meeting minutes March"), "Meeting minutes March"))
+        Operate(s, "convertsfd", Row(body, "Meeting minutes March"))
+        body = Operate(s, "undocheckout", Row(s.GetPage("doclisting.aspx").Body, "Meeting minutes March"))
+        Assert.Equal("0", Row(body, "Meeting minutes March")("IsSFD"))
+        Assert.Equal({"Attendees.htm", "Minutes.txt"}, Names(body).Where(Function(n) n.Contains(".")).OrderBy(Function(n) n))
     End Sub
 
     <Fact>

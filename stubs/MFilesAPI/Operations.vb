@@ -212,7 +212,9 @@ Namespace MFilesAPI
             Locked(Sub()
                        Dim tv As New TypedValue
                        tv.SetValue(MFDataType.MFDatatypeBoolean, SingleFile)
-                       S.CheckedOut(ObjVer).Last.SetProp(22, tv)
+                       Dim o = S.CheckedOut(ObjVer)
+                       If SingleFile AndAlso o.Last.Files.Count <> 1 Then Throw Fail("Only a document with exactly one file can be a single-file document.")
+                       o.Last.SetProp(22, tv)
                    End Sub)
         End Sub
         Public Function ChangePermissionsToNamedACL(ObjVer As ObjVer, NamedACL As Integer, ChangeAllVersions As Boolean) As ObjectVersion
