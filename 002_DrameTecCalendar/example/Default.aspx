@@ -5,7 +5,7 @@
     void Page_Load(object sender, EventArgs e)
     {
         if (!IsPostBack)
-            cal.SpecialDates.Add(new SpecialDate(DateTime.Today.AddDays(7)) { ToolTip = "A week from today" });
+            cal.SpecialDates.Add(new SpecialDate(DateTime.Today.AddDays(7)) { ToolTip = "The \"review\", a week from today" });
     }
 
     void cal_DateChanged(object sender, EventArgs e)

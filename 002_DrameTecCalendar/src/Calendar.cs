@@ -530,7 +530,7 @@ namespace DrameTec.Calendar
 		/// <summary>
 		/// If true, year selector is shown.
 		/// </summary>
-		[Browsable(true), Category("Appearance - settings"), DefaultValue(true), DescriptionAttribute("If true, year selector is shown.") ]
+		[Browsable(true), Category("Appearance - settings"), DefaultValue(false), DescriptionAttribute("If true, year selector is shown.") ]
 		[Bindable(true)]
 		public bool ShowYearSelector
 		{  
@@ -1319,7 +1319,7 @@ namespace DrameTec.Calendar
 				for (int i = 0; i < SpecialDates.Count; i++)
 				{
 					specialDates.Append("new Date(" + SpecialDates[i].Year + "," + (SpecialDates[i].Month - 1) + "," + SpecialDates[i].Day + ")");
-					specialToolTips.Append("\"" + SpecialDates[i].ToolTip + "\"");
+					specialToolTips.Append("\"" + HttpUtility.JavaScriptStringEncode(SpecialDates[i].ToolTip) + "\"");
 
 					//If not last, append comma
 					if (i != SpecialDates.Count - 1)
@@ -1486,7 +1486,7 @@ namespace DrameTec.Calendar
 			writer.Write("} catch(e) {");
 			writer.Write("if (confirm(\"File \\\"" + ScriptPath + "/oboutCalendar.js\\\" cannot be found.\\n\\nSelect OK to go to\\nhttp://www.calendar-vendor.example/calendar/scriptpath.aspx\\nfor more details.\\n\\n\\nOr contact support at support@calendar-vendor.example\")) {");
 			writer.Write("window.location = \"http://www.calendar-vendor.example/calendar/scriptpath.aspx\";}}");
-			writer.Write("if(oboutCalendar_" + ClientID + ".version != \"" + calendarVersion + "\") {alert(\"DLL and oboutCalendar.js versions do not match.\\n\\nDLL version " + calendarVersion + "\\noboutCalendar.js version \" + oboutCalendar_" + ClientID + ".version);}");
+			writer.Write("if(oboutCalendar_" + ClientID + " && oboutCalendar_" + ClientID + ".version != \"" + calendarVersion + "\") {alert(\"DLL and oboutCalendar.js versions do not match.\\n\\nDLL version " + calendarVersion + "\\noboutCalendar.js version \" + oboutCalendar_" + ClientID + ".version);}");
 			writer.Write("</script>");
 
 			writer.Write("\n\n<!--   drametec Calendar version " + calendarVersion + "  http://www.calendar-vendor.example   -->\n\n");

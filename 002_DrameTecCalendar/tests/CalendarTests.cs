@@ -61,6 +61,9 @@ namespace DrameTec.Calendar.Tests
             Assert.Contains(months[next.Month - 1] + " " + next.Year, html);
             Assert.Contains("color:crimson; text-align:center; padding:1px; border:0px solid #993766;\">28</td>", html);
             Assert.Contains(calendar.TitleText, html);
+            // A year selector switched on in the designer is written to the page.
+            calendar.ShowYearSelector = true;
+            Assert.True(TypeDescriptor.GetProperties(calendar)["ShowYearSelector"].ShouldSerializeValue(calendar));
         }
     }
 }

@@ -48,7 +48,7 @@ namespace DrameTec.Calendar.Tests
             Assert.Contains("<span id=\"chosen\">2024-05-17</span>", page);
             Assert.Contains("new Date(2024, 4, 17), 0", page);
             Assert.Contains(specialScript, page);
-            Assert.Contains("new Array(\"A week from today\")", page);
+            Assert.Contains("new Array(\"The \\\"review\\\", a week from today\")", page);
         }
 
         [Fact]

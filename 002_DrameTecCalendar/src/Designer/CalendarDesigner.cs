@@ -36,7 +36,7 @@ namespace DrameTec.Calendar.Designer
                     builder.Append("<td style=\"font:bold 12px Tahoma; color:#333333; text-align:center; padding-left:4px; padding-right:4px; cursor:hand;\">");
                     builder.Append(calendar.TextArrowRight);
                     builder.Append("</td>");
-                    builder.Append("</td></tr></table>");
+                    builder.Append("</tr></table></td></tr>");
                 }
                 builder.Append("<tr><td align=\"center\" valign=\"top\">");
                 builder.Append(SetMonth(DateTime.Today).ToString());
@@ -62,7 +62,7 @@ namespace DrameTec.Calendar.Designer
                     builder.Append("<td style=\"font:bold 12px Tahoma; color:#333333; text-align:center; padding-left:4px; padding-right:4px; cursor:hand;\">");
                     builder.Append(calendar.TextArrowRight);
                     builder.Append("</td>");
-                    builder.Append("</td></tr></table>");
+                    builder.Append("</tr></table></td></tr>");
                 }
 
                 builder.Append("</table>");
