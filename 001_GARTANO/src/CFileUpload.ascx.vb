@@ -324,14 +324,15 @@ Partial Public Class FileUpload
 
     ''' <summary>
     ''' Starts at 0 when unset. Every processed command raises it by one, and links rendered
-    ''' afterwards carry the new value.
+    ''' afterwards carry the new value. It is kept in the session beside the file list, not in
+    ''' view state, which a resubmitted post would bring back with its old value.
     ''' </summary>
     Private Property CommandCounter() As Integer
         Get
-            Return CType(ViewState("CommandCounter"), Integer)
+            Return CType(Session("CMFUploadedFilesCommandCounter"), Integer)
         End Get
         Set(ByVal Value As Integer)
-            ViewState("CommandCounter") = Value
+            Session("CMFUploadedFilesCommandCounter") = Value
         End Set
     End Property
 

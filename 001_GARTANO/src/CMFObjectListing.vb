@@ -419,9 +419,8 @@ Public Class CMFObjectListing
                 End If
             End If
 
+            ' PrintOneDoc moves lNumRows past the rows it prints.
             szOutput = szOutput & PrintOneDoc(oDocumentEnumerator, lNumRows, szJavas, bPrintDocumentStatus)
-
-            lNumRows = lNumRows + 1
         End While
 
         ' Selected item
@@ -973,8 +972,8 @@ Public Class CMFObjectListing
         szSize = ""
         For iPom = Len(szTmp) - 1 To 0 Step -1
             szSize = szTmp(iPom) & szSize
-            If (Len(szTmp) - 1 - iPom) Mod 2 = 0 And Not iPom = Len(szTmp) - 1 Then
-                ' Put a space for each second number in size (after two numbers (seconds of each number))
+            If (Len(szTmp) - iPom) Mod 3 = 0 And Not iPom = 0 Then
+                ' Put a space before each group of three digits, counted from the right
                 szSize = " " & szSize
             End If
         Next

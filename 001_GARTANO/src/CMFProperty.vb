@@ -426,14 +426,14 @@ Public Class CMFPropertyBoolean
 
     Public Overrides Function ValidateValue() As Boolean
         ValidateValue = True
-        ' Only -1, 0 and 1 are accepted; automatic values skip the check.
-        If GetValue() <> -1 And GetValue() <> 0 And GetValue() <> 1 And Not AutomaticValueType Then ValidateValue = False
+        ' Only -1, 0 and 1 are accepted; automatic values (which may read as "") skip the check.
+        If Not AutomaticValueType AndAlso (GetValue() <> -1 And GetValue() <> 0 And GetValue() <> 1) Then ValidateValue = False
     End Function
 
     Public Overrides Function IsNULL() As Boolean
         IsNULL = False
-        ' CInt here fails if Value is "" (the automatic-value case) or Nothing.
-        If CInt(Value) = -1 Then IsNULL = True
+        ' An automatic value that reads as "" (or Nothing) is NULL too.
+        If CStr(Value) = "" OrElse CInt(Value) = -1 Then IsNULL = True
     End Function
 
     Public Overrides Sub RenderControl(ByRef oTableRow As System.Web.UI.WebControls.TableRow, _
@@ -496,6 +496,7 @@ Public Class CMFPropertyBoolean
         ' CInt throws on text that is not an integer. The result is stored only when EditAccess is
         ' True.
         SetValue(CInt(szValue))
+        SetValueFromForm = True
     End Function
 End Class
 
@@ -624,6 +625,7 @@ Public Class CMFPropertyDate
 
     Public Overrides Function SetValueFromForm(ByRef szValue As String, ByRef oParam As Object) As Boolean
         SetValue(szValue)
+        SetValueFromForm = True
     End Function
 End Class
 
@@ -646,8 +648,7 @@ Public Class CMFPropertyFILETIME
         Dim oValue As Object = Nothing
 
         If Not IsNULL() Then
-            ' Values outside the Long range make CLng throw; ValidateValue does not check the
-            ' range.
+            ' ValidateValue has refused values outside the Long range.
             oValue = CLng(Value)
             oTypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeFILETIME, oValue)
         Else
@@ -669,6 +670,9 @@ Public Class CMFPropertyFILETIME
                 If InStr(CStr(Value), ".") <> 0 Or InStr(CStr(Value), ",") <> 0 Then
                     ValidateValue = False
 
+                ElseIf CDbl(Value) < -(2 ^ 63) Or CDbl(Value) >= 2 ^ 63 Then
+                    ' Outside the Long range CLng would overflow on save.
+                    ValidateValue = False
                 End If
             Else
                 ValidateValue = False
@@ -724,6 +728,7 @@ Public Class CMFPropertyFILETIME
 
     Public Overrides Function SetValueFromForm(ByRef szValue As String, ByRef oParam As Object) As Boolean
         SetValue(szValue)
+        SetValueFromForm = True
     End Function
 End Class
 
@@ -812,5 +817,6 @@ Public Class CMFPropertyFloat
 
     Public Overrides Function SetValueFromForm(ByRef szValue As String, ByRef oParam As Object) As Boolean
         SetValue(szValue)
+        SetValueFromForm = True
     End Function
 End Class

@@ -403,6 +403,8 @@ Public MustInherit Class CMFPropertyLookupBase
                     dicNewVals.Add(valItem.Key, valItem.Value)
                 End If
             Next
+            ' The new value is the baseline of the next call.
+            m_arrPreviousValue = dicVals.Values.ToArray()
             Me.SelectedItemsChanged(dicNewVals, dicDeletedVals)
         End If
     End Sub

@@ -84,6 +84,7 @@ Public Class CMFPropertyMultiLineText
     ''' </summary>
     Public Overrides Function SetValueFromForm(ByRef szValue As String, ByRef oParam As Object) As Boolean
         SetValue(szValue)
+        SetValueFromForm = True
     End Function
 
 End Class

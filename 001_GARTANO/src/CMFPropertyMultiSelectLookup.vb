@@ -170,7 +170,8 @@ Public Class CMFPropertyMultiSelectLookup
 					End If
 				Next
 
-				Dim iFromValueListID As Integer = selectedItemsFromOwner(0).ValueListID
+				' The owner's own value list: its first slot may be empty.
+				Dim iFromValueListID As Integer = oPropOwner.GetValueListID()
 				If RealObjectType Then
 					oSearchCondition = New SearchCondition()
 					oSearchCondition.ConditionType = MFConditionType.MFConditionTypeEqual
@@ -280,7 +281,8 @@ Public Class CMFPropertyMultiSelectLookup
 							sAppendText = oCurrentItem.DisplayName & " " & sAppendText
 						End If
 
-						If oCurrentItem.ValueListItemID = oValueListItem.ID Then
+						' An item that the class filter below leaves out is not found.
+						If oCurrentItem.ValueListItemID = oValueListItem.ID And (Not m_bFilterSelectableValueListItems OrElse m_dicValidClasses.ContainsKey(oValueListItem.ID)) Then
 							bFoundSelected = True
 						End If
 					End If
@@ -322,7 +324,8 @@ Public Class CMFPropertyMultiSelectLookup
 						oDropDownList.SelectedValue = iOtherValueListItem
 					Else
 						'This can happen when an object is being deleted and the display name and ID are found on the object but the valuelistitem no longer exists.
-						AssignValueOnIndex(iIndex2, Nothing, dicUnselectIndexes, dicKeepIndexes)
+						' Read-only rendering keeps the stored value: only an editable value is cleared.
+						If EditAccess Then AssignValueOnIndex(iIndex2, Nothing, dicUnselectIndexes, dicKeepIndexes)
 					End If
 				End If
 			End If
@@ -452,6 +455,7 @@ Public Class CMFPropertyMultiSelectLookup
 
 			SelectedItemsChanged(dicUnkeepIndexes, dicKeepIndexes)
 		End If
+		SetValueFromForm = True
 	End Function
 
 	Public Sub AddMoreFields()
@@ -546,13 +550,14 @@ Public Class CMFPropertyMultiSelectLookup
 		End If
 
 		If Not IsNothing(oNewValue) Then
-			dicNewValues.Add(oNewValue.ValueListItemID, oNewValue)
+			dicNewValues(oNewValue.ValueListItemID) = oNewValue
 		End If
 
 		Dim oOldItem As CMFSelectedValueListItem = Me.Value(iIndex)
 
 		If Not IsNothing(oOldItem) Then
-			dicRemovedValues.Add(oOldItem.ValueListItemID, oOldItem)
+			' Two slots may hold the same item.
+			dicRemovedValues(oOldItem.ValueListItemID) = oOldItem
 		End If
 
 		Me.Value(iIndex) = oNewValue

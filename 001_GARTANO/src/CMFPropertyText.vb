@@ -79,5 +79,6 @@ Public Class CMFPropertyText
     Public Overloads Overrides Function SetValueFromForm(ByRef szValue As String, ByRef oParam As Object) As Boolean
         ' set the value
         Me.SetValue(szValue)
+        SetValueFromForm = True
     End Function
 End Class

@@ -90,5 +90,6 @@ Public Class CMFPropertyTime
         If szCurrentTime <> szValue Then
             Me.SetValue(szValue)
         End If
+        SetValueFromForm = True
     End Function
 End Class

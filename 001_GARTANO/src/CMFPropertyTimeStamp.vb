@@ -92,5 +92,6 @@ Public Class CMFPropertyTimeStamp
     Public Overloads Overrides Function SetValueFromForm(ByRef szValue As String, ByRef oParam As Object) As Boolean
         ' set the value
         Me.SetValue(szValue)
+        SetValueFromForm = True
     End Function
 End Class

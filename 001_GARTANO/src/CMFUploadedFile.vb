@@ -183,8 +183,8 @@ Public Class CMFUploadedFile
         ' "draft.pdf" becomes "Report.pdf".
         szTitle = Me.Title
         If String.IsNullOrEmpty(szExtension) Then
-            ' Use old extension in case Title change is intended
-            m_szFileName = szTitle
+            ' Use old extension: an upload without one keeps the whole old name
+            m_szFileName = Me.FileName
         Else
             m_szFileName = szTitle + "." + szExtension
         End If
@@ -224,7 +224,8 @@ Public Class CMFUploadedFile
             End If
 
             Dim result As String = ""
-            If Not IsNothing(datImageLastWrite) Then
+            ' Without either file the date keeps its empty value and the result stays empty.
+            If datImageLastWrite <> New Date Then
                 datImageLastWrite = datImageLastWrite.ToLocalTime
                 result = CStr(datImageLastWrite)
             End If

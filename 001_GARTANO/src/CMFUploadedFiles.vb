@@ -93,12 +93,12 @@ Public Class CMFUploadedFiles
 
         Dim szFileName As String = ""
 
-        ' The dot is added only when there is an extension. Nothing is written to disk for a
-        ' vault-backed entry.
+        ' The name is looked up as a vault-backed entry stores it: with the dot, even without an
+        ' extension. Nothing is written to disk for a vault-backed entry.
         If (Not String.IsNullOrEmpty(oFile.Extension)) = True Then
             szFileName = oFile.Title + "." + oFile.Extension
         Else
-            szFileName = oFile.Title
+            szFileName = oFile.Title + "."
         End If
 
         Dim bFound As Boolean = False
@@ -143,9 +143,9 @@ Public Class CMFUploadedFiles
         Dim bFound As Boolean = False
         Dim iFileIndex As Integer = 0
         For Each File As CMFUploadedFile In m_arrUploadedFiles
-            ' The entry being replaced is skipped, so re-uploading a file with its own current
-            ' name is allowed.
-            If File.FileName = szShortFileName And iFileIndex <> iIndex Then
+            ' The entry keeps its title and takes the upload's extension; that name must be free.
+            ' The entry being replaced is skipped, so keeping its own current name is allowed.
+            If File.FileName = m_arrUploadedFiles(iIndex).Title + "." + Helper.ExtractExtensionFromFileName(szShortFileName) And iFileIndex <> iIndex Then
                 bFound = True
                 Exit For
             End If

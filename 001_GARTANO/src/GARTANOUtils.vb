@@ -137,12 +137,11 @@ Public MustInherit Class CMFListingComparer
         Dim iIndex As Integer = 0
         Dim szTempSize As String = szResult
         szResult = ""
-        ' A space goes before each digit at an even distance from the end, giving a last group of
-        ' three and then pairs. Example: 1264640 bytes is 1235 and shows "1 235 KB". 123456 shows
-        ' "1 23 456".
+        ' A space goes before each group of three digits, counted from the end. Example: 1264640
+        ' bytes is 1235 and shows "1 235 KB". 123456 shows "123 456".
         For iIndex = Len(szTempSize) - 1 To 0 Step -1
             szResult = szTempSize.Chars(iIndex) & szResult
-            If (Len(szTempSize) - 1 - iIndex) Mod 2 = 0 And iIndex <> Len(szTempSize) - 1 Then
+            If (Len(szTempSize) - iIndex) Mod 3 = 0 And iIndex <> 0 Then
                 szResult = " " & szResult
             End If
         Next iIndex

@@ -234,10 +234,12 @@ Public Class [Global]
                     oVaultId = oDefaultVaultSettings.Clone(szGuid)
                     oVaultSpecificKey = oVaultConfigKey.OpenSubKey(szGuid)
                     oVaultId.LoadFromRegistry(oVaultSpecificKey)
+                    oVaultSpecificKey.Close()
                     ' Dictionary.Add throws on a repeated key. No vault subkey may therefore carry
                     ' the GUID the defaults are added under after the loop.
                     oVaultSettingsCollection.Add(oVaultId.GUID, oVaultId)
                 Next
+                oVaultConfigKey.Close()
             End If
             ' Make sure the defaults are in the collection
             oVaultSettingsCollection.Add(oDefaultVaultSettings.GUID, oDefaultVaultSettings)
@@ -257,7 +259,7 @@ Public Class [Global]
                 Next
 
                 Session.Item("mapMimeTypes") = mapMimeTypes
-
+                oMimeTypesKey.Close()
             End If
         End If
 
@@ -307,10 +309,11 @@ Public Class [Global]
         If Not IsNothing(oRegistryKey) Then
             lTimeoutInSeconds = CLng(oRegistryKey.GetValue("SessionTimeout", -1))
             ' A missing value reads as -1. Zero or negative values keep the configured session
-            ' timeout.
+            ' timeout. Session.Timeout is in minutes: the seconds are rounded up.
             If lTimeoutInSeconds > 0 Then
-                Session.Timeout = CInt(lTimeoutInSeconds)
+                Session.Timeout = CInt(Math.Ceiling(lTimeoutInSeconds / 60))
             End If
+            oRegistryKey.Close()
         End If
 
     End Sub
@@ -332,8 +335,9 @@ Public Class [Global]
     ''' </summary>
     Sub Application_Error(ByVal sender As Object, ByVal e As EventArgs)
         Dim ex As Exception
-        ' Fires when an error occurs
-        Session("oLastErr") = Server.GetLastError
+        ' Fires when an error occurs. A request without session state (a missing page, a static
+        ' file) has nowhere to keep it.
+        If Not IsNothing(Context.Session) Then Session("oLastErr") = Server.GetLastError
 
         ex = Server.GetLastError().GetBaseException
 

@@ -518,7 +518,7 @@ End Enum
             For Each szParameter As String In oRequest.QueryString
                 If szOriginalParameters <> "" Then szOriginalParameters = szOriginalParameters & "&"
                 szOriginalParameters = szOriginalParameters & szParameter & "="
-                szOriginalParameters = szOriginalParameters & oRequest.QueryString.Item(szParameter)
+                szOriginalParameters = szOriginalParameters & HttpUtility.UrlEncode(oRequest.QueryString.Item(szParameter))
             Next
 
             If Not bShowLoginRequiredDialog Then
@@ -642,6 +642,7 @@ End Enum
             szPassword = oRegKey.GetValue("Password", "")
             szDomain = oRegKey.GetValue("Domain", "")
             szVault = oRegKey.GetValue("Vault", "")
+            oRegKey.Close()
 
             If szUserName <> "" And szVault <> "" Then
                 iLoginResult = Helper.InitializeMFilesAPI(oApplication, oSession, mfauthtype, szUserName, szPassword, szDomain)
@@ -850,7 +851,7 @@ End Enum
         ' gives 1500, which becomes "1 500 KB".
         For iLoop = Len(szResult) - 1 To 0 Step -1
             szNewResult = szResult.Chars(iLoop) & szNewResult
-            If (Len(szResult) - 1 - iLoop) Mod 2 = 0 And iLoop <> Len(szResult) - 1 Then
+            If (Len(szResult) - iLoop) Mod 3 = 0 And iLoop <> 0 Then
                 szNewResult = " " & szNewResult
             End If
         Next

@@ -54,6 +54,7 @@ Public Class VaultSettings
 
       If (Not (IsNothing(regViewsRoot))) Then
         ReadViewSettings(regViewsRoot)
+        regViewsRoot.Close()
       End If
 
       If (CStr(regVaultRoot.GetValue("ShowViewIDs")) = "1") Then
@@ -100,6 +101,7 @@ Public Class VaultSettings
           m_dicViewSettings.Add(viewsettings.ViewID, viewsettings)
         End If
       End If
+      viewKey.Close()
     Next
   End Sub
   Private Shared Sub ReadViewSettingsFromKey(ByVal viewsettings As ViewSettings, ByVal regViewKey As Microsoft.Win32.RegistryKey)

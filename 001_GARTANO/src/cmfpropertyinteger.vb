@@ -22,8 +22,7 @@ Public Class CMFPropertyInteger
 		GetValueForMFilesAPIPropertyValue = New MFilesAPI.TypedValue
 		Dim oValue As Object = Nothing
 		If Me.IsNULL <> True Then
-			' CInt raises OverflowException for text outside the 32-bit range, because
-			' ValidateValue does not check range.
+			' ValidateValue has refused text outside the 32-bit range.
 			oValue = CInt(Me.Value)
 			GetValueForMFilesAPIPropertyValue.SetValue(MFilesAPI.MFDataType.MFDatatypeInteger, oValue)
 		Else
@@ -40,6 +39,9 @@ Public Class CMFPropertyInteger
 				' IsNumeric accepts decimal and thousands separators, so text such as "1.5" or
 				' "1,000" is rejected here.
 				If InStr(CStr(Me.Value), ".") <> 0 Or InStr(CStr(Me.Value), ",") <> 0 Then
+					ValidateValue = False
+				ElseIf CDbl(Me.Value) < Integer.MinValue Or CDbl(Me.Value) > Integer.MaxValue Then
+					' Outside the 32-bit range CInt would overflow on save.
 					ValidateValue = False
 				End If
 			Else
@@ -89,13 +91,13 @@ Public Class CMFPropertyInteger
 	End Sub
 
 	''' <summary>
-	''' The form text is stored unvalidated. No result is assigned, so this always returns
-	''' False.
+	''' The form text is stored unvalidated; ValidateValue checks it later.
 	''' </summary>
 	Public Overrides Function SetValueFromForm( _
 						ByRef szValue As String, _
 						ByRef oParam As Object) As Boolean
 		Call Me.SetValue(szValue)
+		SetValueFromForm = True
 	End Function
 
 End Class

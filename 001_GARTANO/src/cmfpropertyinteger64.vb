@@ -22,8 +22,7 @@ Public Class CMFPropertyInteger64
 		GetValueForMFilesAPIPropertyValue = New MFilesAPI.TypedValue
 		Dim oValue As Object = Nothing
 		If Me.IsNULL <> True Then
-			' CLng raises OverflowException for text outside the 64-bit range, because
-			' ValidateValue does not check range.
+			' ValidateValue has refused text outside the 64-bit range.
 			oValue = CLng(Me.Value)
 			GetValueForMFilesAPIPropertyValue.SetValue(MFilesAPI.MFDataType.MFDatatypeInteger64, oValue)
 		Else
@@ -40,6 +39,9 @@ Public Class CMFPropertyInteger64
 				' IsNumeric accepts decimal and thousands separators, so text such as "1.5" or
 				' "1,000" is rejected here.
 				If InStr(CStr(Me.Value), ".") <> 0 Or InStr(CStr(Me.Value), ",") <> 0 Then
+					ValidateValue = False
+				ElseIf CDbl(Me.Value) < -(2 ^ 63) Or CDbl(Me.Value) >= 2 ^ 63 Then
+					' Outside the 64-bit range CLng would overflow on save.
 					ValidateValue = False
 				End If
 			Else
@@ -89,12 +91,12 @@ Public Class CMFPropertyInteger64
 	End Sub
 
 	''' <summary>
-	''' The form text is stored unvalidated. No result is assigned, so this always returns
-	''' False.
+	''' The form text is stored unvalidated; ValidateValue checks it later.
 	''' </summary>
 	Public Overrides Function SetValueFromForm( _
 						ByRef szValue As String, _
 						ByRef oParam As Object) As Boolean
 		Call Me.SetValue(szValue)
+		SetValueFromForm = True
 	End Function
 End Class

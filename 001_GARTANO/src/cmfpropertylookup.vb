@@ -280,8 +280,7 @@ Public Class CMFPropertyLookup
 
 	''' <summary>
 	''' This acts only when the posted ID differs from the current one. CInt throws on
-	''' non-numeric text. The owner is resolved only if the value was NULL before. No result is
-	''' assigned, so this returns False.
+	''' non-numeric text. The owner is resolved only if the value was NULL before.
 	''' </summary>
 	Public Overrides Function SetValueFromForm( _
 						ByRef szValue As String, _
@@ -312,6 +311,7 @@ Public Class CMFPropertyLookup
 				Call Me.ResolveOwner()
 			End If
 		End If
+		SetValueFromForm = True
 	End Function
 
 	Public Sub SetFilterString(ByVal szString As String)

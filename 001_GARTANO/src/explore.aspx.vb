@@ -103,7 +103,7 @@ Public Class explore
         Else
             ' Vault Root Tree Asked
             ' Bug_36266  07/11/2008
-            Session.Item("iListingID") = 0
+            Session.Item("lListingID") = 0
             GenerateVaultRootTree(oVault, oTree)
             Me.m_bVaultRootTreeAsked = True
             m_szTree = oTree.HTML()

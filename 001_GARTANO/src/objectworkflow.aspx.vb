@@ -73,6 +73,8 @@ Public Class objectworkflow
         ' Lists are filled only on the first load; on postback they keep the items and selections
         ' posted back, so the user's choices are not overwritten.
         If IsPostBack = False Then
+            ' A hidden or deleted workflow kept for an object opened earlier does not belong to this one.
+            Me.HiddenOrDeletedWorkflowState = Nothing
             Dim oWorkflowState As MFilesAPI.ObjectVersionWorkflowState = oVault.ObjectPropertyOperations.GetWorkflowState(m_oObjVer, False)
 
             ' -1 means "none", the same value as the empty first item in both lists.
@@ -243,9 +245,9 @@ Public Class objectworkflow
             ' state hidden or deleted
             If Not IsNothing(Me.HiddenOrDeletedWorkflowState) And bSelectedStateFound = False Then
                 Dim oDeletedState As MFilesAPI.ObjectVersionWorkflowState = Me.HiddenOrDeletedWorkflowState
-                ' Only when the stored state belongs to the workflow being listed; after the user
-                ' switches to another workflow nothing is added.
-                If oDeletedState.Workflow.TypedValue.Value(0, 0) = lWorkflow Then
+                ' Only when the stored state belongs to the workflow being listed and is set; after
+                ' the user switches to another workflow nothing is added.
+                If oDeletedState.Workflow.TypedValue.Value(0, 0) = lWorkflow And Not oDeletedState.State.TypedValue.IsNULL Then
                     Dim bDeleted As Boolean = oDeletedState.State.TypedValue.Value(0, 3)
                     Dim sStateName As String = oDeletedState.State.TypedValue.Value(0, 1)
                     If String.IsNullOrEmpty(sStateName) Then

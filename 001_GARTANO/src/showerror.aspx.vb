@@ -53,20 +53,20 @@ Public Class showerror
             End While
             lLen = lLen
 
-            szShortDescription = Left(szErrorMessage, lLen)
+            szShortDescription = Server.HtmlEncode(Left(szErrorMessage, lLen))
             szDetailedErrorMessage = Mid(szErrorMessage, lLen + 5, Len(szErrorMessage) - lLen - 14)
 
-            szDetailedErrorMessage = Replace(szDetailedErrorMessage, vbCrLf, "<br>")
+            szDetailedErrorMessage = Replace(Server.HtmlEncode(szDetailedErrorMessage), vbCrLf, "<br>")
         Else
             szShortDescription = szErrorMessage
-            szShortDescription = Replace(szShortDescription, vbCrLf, "<br>")
+            szShortDescription = Replace(Server.HtmlEncode(szShortDescription), vbCrLf, "<br>")
             szDetailedErrorMessage = szErrorMessage
-            szDetailedErrorMessage = Replace(szDetailedErrorMessage, vbCrLf, "<br>")
+            szDetailedErrorMessage = Replace(Server.HtmlEncode(szDetailedErrorMessage), vbCrLf, "<br>")
         End If
         szStack = Session("oLastErr").InnerException.StackTrace
         Dim sz As String
         sz = "   "
-        szStack = Replace(szStack, sz, "<br>")
+        szStack = Replace(Server.HtmlEncode(szStack), sz, "<br>")
         If Left(szStack, 4) = "<br>" Then
             szStack = Mid(szStack, 5)
         End If

@@ -155,7 +155,7 @@ Public Class taskpane
                     m_szNewObjectRows += "<td width='16px' height='16px'><img src='" & szICONURL & "' width='16' height='16' border='0'></td>"
                     m_szNewObjectRows += "<td height='16px' class='MFTaskPaneMenuItem'>" & _
                                                          "<a href='javascript:MFNewObject(" & oObjType.ID & ", " & szSingleFileSuf & " )'>" & _
-                                                         oObjType.NameSingular & "</a><td>"
+                                                         oObjType.NameSingular & "</a></td>"
                     m_szNewObjectRows += "</tr>"
 
                 End If

@@ -26,7 +26,8 @@ Public Class xmlinterface
 
     Dim szTask As String = Request.QueryString("task")
     Dim szUsername As String = Request.QueryString("username")
-    szPassword = Request.QueryString("password")
+    ' The password is read only from a posted form: an address ends up in logs and histories.
+    szPassword = ""
     szDomain = Request.QueryString("domain")
     Dim szVault As String = Request.QueryString("vault")
     szSearchString = Request.QueryString("searchstring")

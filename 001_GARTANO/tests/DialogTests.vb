@@ -107,7 +107,10 @@ Public Class DialogTests
         Dim p As Page = s.GetPage("xmlinterface.aspx?task=properties&objtype=0&objid=1&objver=2")
         Assert.StartsWith("<?xml version='1.0'?><error><description>", p.Body)
         Assert.Contains("text/xml", p.Headers("Content-Type"))
+        ' The password is taken from a posted form only, not from the address.
         p = s.GetPage("xmlinterface.aspx?task=login&username=alice&password=alice&vault=" & WebUtility.UrlEncode(GlobalTests.SampleVault))
+        Assert.Contains("<error>", p.Body)
+        p = s.Post("xmlinterface.aspx", Fields("task", "login", "username", "alice", "password", "alice", "vault", GlobalTests.SampleVault))
         Assert.DoesNotContain("<error>", p.Body)
         p = s.GetPage("xmlinterface.aspx?task=search&searchstring=" & WebUtility.UrlEncode("Project plan"))
         Assert.Contains("Project plan", p.Body)

@@ -133,12 +133,13 @@ Public Class ObjectPagesTests
     Public Sub ModifyFilesAddsRenamesAndRemoves()
         Dim s As WebSession = site.SignedIn()
         Dim title As String = CreateCheckedOut(s, "Modify")
-        Dim p As Page = s.GetPage("ModifyFiles.aspx?objver=" & Find(s, title)(0)("ObjVers"))
-        p = Command(s, p, "Remove", 1)
-        Assert.DoesNotContain("b.txt", p.Body)
+        Dim p As Page = Upload(s, s.GetPage("ModifyFiles.aspx?objver=" & Find(s, title)(0)("ObjVers")), "c.txt", "ccc")
+        Dim removed As Page = Command(s, p, "Remove", 1)
+        Assert.DoesNotContain("b.txt", removed.Body)
+        ' The same post sent again (a browser's refresh) removes nothing more.
+        Assert.Contains("c.txt", Command(s, p, "Remove", 1).Body)
         ' A replacement of another type renames the file: its title stays, its extension changes.
-        p = Upload(s, Command(s, p, "Replace", 0), "other.htm", "<p>a</p>")
-        p = Upload(s, p, "c.txt", "ccc")
+        p = Upload(s, Command(s, removed, "Replace", 0), "other.htm", "<p>a</p>")
         Assert.Contains("if (1 == 1) MFRefreshListing();", s.PostBack(p, Fields("m_FileUpload$m_btnOK", "OK")).Body)
         Dim rows = Find(s, title).Skip(1).ToList()
         Assert.Equal({"a.htm", "c.txt"}, rows.Select(Function(r) r("FileNames")).ToArray())
@@ -202,6 +203,12 @@ Public Class ObjectPagesTests
         Assert.Contains("var g_szErr = 'The value of the field \""Amount\"" is not valid.';", p.Body)
         ' The form stays for correcting.
         Assert.Contains("var g_szErr = '';", s.PostBack(p, Fields(Field(p, 1006), "7.5", "button_ok", "OK")).Body)
+        ' Whole numbers beyond the range of their type are refused too.
+        p = ChooseClass(s, s.GetPage("editdocprops.aspx?objecttypeid=0"), "11")
+        p = s.PostBack(p, Fields(Field(p, 0), Unique("Refused"), Field(p, 1004), "3000000000", "dd_named_acl", "1", "button_ok", "OK"))
+        Assert.Contains("var g_szErr = 'The value of the field \""Page count\"" is not valid.';", p.Body)
+        p = s.PostBack(p, Fields(Field(p, 1004), "3", Field(p, 1005), "99999999999999999999", "button_ok", "OK"))
+        Assert.Contains("var g_szErr = 'The value of the field \""Archive number\"" is not valid.';", p.Body)
     End Sub
 
     <Fact>
@@ -256,6 +263,8 @@ Public Class ObjectPagesTests
         Assert.Empty(Field(p, 1011, "_1"))
         p = s.PostBack(p, Fields("task", "removeproperty", "taskparam", "1002"))
         Assert.Empty(Field(p, 1002))
+        ' An automatic yes/no property added by hand has no value yet.
+        Assert.Contains("javascript:MFRemoveProperty(1022);", s.PostBack(p, Fields("task", "addproperty", "taskparam", "1022")).Body)
     End Sub
 
     <Fact>

@@ -38,6 +38,10 @@ Public Class SignInTests
         Dim p As Page = site.NewSession().SignIn("alice", "wrong")
         Assert.Contains("Authentication failed", p.Body)
         Assert.Contains("Show details", p.Body)
+        ' Text from the address in an error's message is shown as text.
+        Dim s As WebSession = site.SignedIn()
+        s.GetPage("docprops.aspx?objver=a%26b")
+        Assert.Contains("a&amp;b", s.GetPage("showerror.aspx").Body)
     End Sub
 
     <Fact>
