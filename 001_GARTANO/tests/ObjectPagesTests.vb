@@ -235,6 +235,13 @@ Public Class ObjectPagesTests
         Assert.Equal({""}, Options(p, 1013))
         p = s.PostBack(p, Fields(Field(p, 1012), "2", "__EVENTTARGET", Field(p, 1012)))
         Assert.Equal({"", "Leeds", "London"}, Options(p, 1013))
+        ' Also when the owner is a multi-select lookup whose first slot is empty.
+        p = ChooseClass(s, s.GetPage("editdocprops.aspx?objecttypeid=0"), "0")
+        p = s.PostBack(p, Fields("task", "addproperty", "taskparam", "1023"))
+        p = s.PostBack(p, Fields("task", "addproperty", "taskparam", "1024"))
+        p = s.PostBack(p, Fields("task", "morefields", "taskparam", "1023"))
+        p = s.PostBack(p, Fields(Field(p, 1023, "_1"), "3", "__EVENTTARGET", Field(p, 1023, "_1")))
+        Assert.Equal({"", "Berlin"}, Options(p, 1024, "_0"))
     End Sub
 
     <Fact>
@@ -315,8 +322,8 @@ Public Class ObjectPagesTests
         Return Regex.Match(p.Body, "name=""(\d+_prop_" & pd & slot & ")""").Groups(1).Value
     End Function
 
-    Private Shared Function Options(p As Page, pd As Integer) As String()
-        Dim list As String = Regex.Match(p.Body, "name=""\d+_prop_" & pd & """.*?</select>", RegexOptions.Singleline).Value
+    Private Shared Function Options(p As Page, pd As Integer, Optional slot As String = "") As String()
+        Dim list As String = Regex.Match(p.Body, "name=""\d+_prop_" & pd & slot & """.*?</select>", RegexOptions.Singleline).Value
         Return Regex.Matches(list, "<option[^>]*>([^<]*)<").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
     End Function
 
