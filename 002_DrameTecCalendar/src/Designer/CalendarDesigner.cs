@@ -41,7 +41,7 @@ namespace DrameTec.Calendar.Designer
                 builder.Append("<tr><td align=\"center\" valign=\"top\">");
                 builder.Append(SetMonth(DateTime.Today).ToString());
 
-                if (((Calendar)this.Component).DoubleCalendarMode)
+                if (calendar.DoubleCalendarMode)
                 {
                     builder.Append("</td><td align=\"center\" valign=\"top\">");
                     builder.Append(SetMonth(DateTime.Today.AddMonths(1)).ToString());
@@ -194,12 +194,11 @@ namespace DrameTec.Calendar.Designer
         private bool IsDateSpecial(DateTime dt)
         {
             Calendar calendar = (Calendar)this.Component;
-            Calendar.CalendarSpecialDates specialDates = calendar.SpecialDates;
-            if (specialDates.Count > 0)
+            if (calendar.SpecialDates.Count > 0)
             {
                 for (int index = 0; index < calendar.SpecialDates.Count; index++)
                 {
-                    if ((dt.Day == calendar.SpecialDates[index].Day) && (dt.Month == ((Calendar)this.Component).SpecialDates[index].Month) && (dt.Year == calendar.SpecialDates[index].Year))
+                    if ((dt.Day == calendar.SpecialDates[index].Day) && (dt.Month == calendar.SpecialDates[index].Month) && (dt.Year == calendar.SpecialDates[index].Year))
                     {
                         return true;
                     }
