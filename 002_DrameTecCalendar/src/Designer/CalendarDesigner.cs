@@ -39,12 +39,12 @@ namespace DrameTec.Calendar.Designer
                     builder.Append("</tr></table></td></tr>");
                 }
                 builder.Append("<tr><td align=\"center\" valign=\"top\">");
-                builder.Append(SetMonth(DateTime.Today).ToString());
+                builder.Append(BuildMonth(DateTime.Today).ToString());
 
                 if (calendar.DoubleCalendarMode)
                 {
                     builder.Append("</td><td align=\"center\" valign=\"top\">");
-                    builder.Append(SetMonth(DateTime.Today.AddMonths(1)).ToString());
+                    builder.Append(BuildMonth(DateTime.Today.AddMonths(1)).ToString());
                 }
 
                 builder.Append("</td></tr>");
@@ -81,7 +81,7 @@ namespace DrameTec.Calendar.Designer
         /// </summary>
         /// <param name="dt">The System.DateTime instance.</param>
         /// <returns>A System.Text.StringBuilder instance that contains the formatted calendar.</returns>
-        private StringBuilder SetMonth(DateTime dt)
+        private StringBuilder BuildMonth(DateTime dt)
         {
             Calendar calendar = (Calendar)this.Component;
             int month = dt.Month;
