@@ -50,15 +50,15 @@ namespace DrameTec.Calendar
 
 			XmlNode mRoot = doc.CreateNode(XmlNodeType.Element, "calendar", "");
 
-			foreach (SpecialDate i in SpecialDates)
+			foreach (SpecialDate specialDate in SpecialDates)
 			{
 				XmlElement el;
 
 				el = doc.CreateElement("specialdate");
-				el.SetAttribute("year", i.Year.ToString());
-				el.SetAttribute("month", i.Month.ToString());
-				el.SetAttribute("day", i.Day.ToString());
-				el.SetAttribute("tooltip", i.ToolTip);
+				el.SetAttribute("year", specialDate.Year.ToString());
+				el.SetAttribute("month", specialDate.Month.ToString());
+				el.SetAttribute("day", specialDate.Day.ToString());
+				el.SetAttribute("tooltip", specialDate.ToolTip);
 
 				mRoot.AppendChild(el);
 			}
@@ -69,7 +69,7 @@ namespace DrameTec.Calendar
 		#endregion
 
 		#region LoadViewState
-		private void LoadViewState()
+		private void LoadSpecialDates()
 		{
 			if (ViewState["CalendarItems"] == null ||
 				SpecialDates.Count > 0)
@@ -119,8 +119,8 @@ namespace DrameTec.Calendar
 		/// </summary>
 		protected virtual void OnDateChanged(EventArgs e)
 		{
-			DateChangedEventHandler DateChanged = (DateChangedEventHandler) Events[EventDateChanged];
-			if (DateChanged != null) DateChanged(this, e);
+			DateChangedEventHandler handler = (DateChangedEventHandler) Events[EventDateChanged];
+			if (handler != null) handler(this, e);
 		}
 		#endregion
 
@@ -186,7 +186,7 @@ namespace DrameTec.Calendar
 		{
 			base.LoadViewState (savedState);
 
-			this.LoadViewState();
+			this.LoadSpecialDates();
 		}
 
 		protected override object SaveViewState()
