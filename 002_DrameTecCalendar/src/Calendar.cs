@@ -80,8 +80,7 @@ namespace DrameTec.Calendar
 			doc.XmlResolver = null;
 			doc.LoadXml((string)ViewState["CalendarItems"]);
 
-			if (!doc.DocumentElement.HasChildNodes) {}
-			else 
+			if (doc.DocumentElement.HasChildNodes)
 			{
 				XmlNodeList XMLNodes = doc.DocumentElement.ChildNodes;
 				for(int i = 0; i < XMLNodes.Count; i++)
