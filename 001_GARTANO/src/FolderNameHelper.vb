@@ -98,7 +98,7 @@ Friend Module FolderNameHelper
             iLevel0DDLV = oExpressionEx.Expression.DataTypedValueValueList
 
             With oDynValueCondition
-                .Expression.DataStatusValueType = CType(6, MFilesAPI.MFStatusType)
+                .Expression.DataStatusValueType = MFilesAPI.MFStatusType.MFStatusTypeObjectTypeID
                 .Expression.DataStatusValueDataFunction = MFilesAPI.MFDataFunction.MFDataFunctionNoFunction
                 .ConditionType = MFilesAPI.MFConditionType.MFConditionTypeEqual
                 .TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeLookup, iLevel0DDLV)
@@ -111,7 +111,7 @@ Friend Module FolderNameHelper
             oConditionForListing = New MFilesAPI.SearchCondition
 
             With oConditionForListing
-                .Expression.DataStatusValueType = CType(7, MFilesAPI.MFStatusType)
+                .Expression.DataStatusValueType = MFilesAPI.MFStatusType.MFStatusTypeIsLatestCheckedInVersion
                 .Expression.DataStatusValueDataFunction = MFilesAPI.MFDataFunction.MFDataFunctionNoFunction
                 .ConditionType = MFilesAPI.MFConditionType.MFConditionTypeEqual
                 .TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeBoolean, True)
@@ -247,10 +247,10 @@ Friend Module FolderNameHelper
         '// Take the expression associated with this level
         oConditionExpression = oExpressionEx.Expression
 
-        If (oConditionExpression.Type = CType(3, MFilesAPI.MFExpressionType)) Then
-            If (oConditionExpression.DataStatusValueType = CType(9, MFilesAPI.MFStatusType)) Then
+        If (oConditionExpression.Type = MFilesAPI.MFExpressionType.MFExpressionTypeStatusValue) Then
+            If (oConditionExpression.DataStatusValueType = MFilesAPI.MFStatusType.MFStatusTypeLatestOrSpecific) Then
                 bSearchForItemsInSpecineOrLatest = True
-            ElseIf (oConditionExpression.DataStatusValueType = CType(4, MFilesAPI.MFStatusType) And Not IsNothing(szSerializedTypedValueParent)) Then
+            ElseIf (oConditionExpression.DataStatusValueType = MFilesAPI.MFStatusType.MFStatusTypeObjectVersionID And Not IsNothing(szSerializedTypedValueParent)) Then
                 Dim aqTypeValueParent As Byte()
                 aqTypeValueParent = Helper.UnserializeByteArray(szSerializedTypedValueParent)
                 Dim tvvParent As New MFilesAPI.TypedValue
