@@ -32,7 +32,7 @@ Friend Module FolderNameHelper
         Dim oExpressionEx As MFilesAPI.ExpressionEx
         Dim oDynValueCondition As MFilesAPI.SearchCondition
         Dim oConditionForListing As MFilesAPI.SearchCondition
-        Dim iLevel0DDLV As Integer
+        Dim iValueListID As Integer
 
         oExpressionLevels = view.Levels
         oTargetExpressionEx = Nothing
@@ -95,13 +95,13 @@ Friend Module FolderNameHelper
 
             ' The value list ID itself, not an item of it, becomes the lookup value of the first
             ' added condition.
-            iLevel0DDLV = oExpressionEx.Expression.DataTypedValueValueList
+            iValueListID = oExpressionEx.Expression.DataTypedValueValueList
 
             With oDynValueCondition
                 .Expression.DataStatusValueType = MFilesAPI.MFStatusType.MFStatusTypeObjectTypeID
                 .Expression.DataStatusValueDataFunction = MFilesAPI.MFDataFunction.MFDataFunctionNoFunction
                 .ConditionType = MFilesAPI.MFConditionType.MFConditionTypeEqual
-                .TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeLookup, iLevel0DDLV)
+                .TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeLookup, iValueListID)
             End With
 
             ' These two extra conditions are appended only for filtered levels, after all
@@ -242,23 +242,23 @@ Friend Module FolderNameHelper
         Dim oTypedValue As MFilesAPI.TypedValue
         Dim oSearchCondition As MFilesAPI.SearchCondition
         Dim oConditionExpression As MFilesAPI.Expression
-        Dim bSearchForItemsInSpecineOrLatest As Boolean = False
+        Dim bSearchForItemsInSpecificOrLatest As Boolean = False
 
         '// Take the expression associated with this level
         oConditionExpression = oExpressionEx.Expression
 
         If (oConditionExpression.Type = MFilesAPI.MFExpressionType.MFExpressionTypeStatusValue) Then
             If (oConditionExpression.DataStatusValueType = MFilesAPI.MFStatusType.MFStatusTypeLatestOrSpecific) Then
-                bSearchForItemsInSpecineOrLatest = True
+                bSearchForItemsInSpecificOrLatest = True
             ElseIf (oConditionExpression.DataStatusValueType = MFilesAPI.MFStatusType.MFStatusTypeObjectVersionID And Not IsNothing(szSerializedTypedValueParent)) Then
-                Dim aqTypeValueParent As Byte()
-                aqTypeValueParent = Helper.UnserializeByteArray(szSerializedTypedValueParent)
-                Dim tvvParent As New MFilesAPI.TypedValue
-                tvvParent.Unserialize(aqTypeValueParent, False)
-                If (tvvParent.DataType = MFilesAPI.MFDataType.MFDatatypeLookup) Then
-                    If (CType(tvvParent.Value, Integer) = VALUELISTITEM_LATESTORSPECIFIC_LATEST) Then
+                Dim aBytesParent As Byte()
+                aBytesParent = Helper.UnserializeByteArray(szSerializedTypedValueParent)
+                Dim oTypedValueParent As New MFilesAPI.TypedValue
+                oTypedValueParent.Unserialize(aBytesParent, False)
+                If (oTypedValueParent.DataType = MFilesAPI.MFDataType.MFDatatypeLookup) Then
+                    If (CType(oTypedValueParent.Value, Integer) = VALUELISTITEM_LATESTORSPECIFIC_LATEST) Then
                         ' The value is reference a value list that contains latest or specific so always search for all folders as they change.
-                        bSearchForItemsInSpecineOrLatest = True
+                        bSearchForItemsInSpecificOrLatest = True
                     End If
                 End If
             End If
@@ -266,7 +266,7 @@ Friend Module FolderNameHelper
 
         ' When the flag is set, this level contributes no condition, so its selected value does
         ' not narrow the listing.
-        If (Not bSearchForItemsInSpecineOrLatest) Then
+        If (Not bSearchForItemsInSpecificOrLatest) Then
             '// Add a basic search condition based on the typed value
             aBytes = Helper.UnserializeByteArray(szSerializedTypedValue)
             oTypedValue = New MFilesAPI.TypedValue
