@@ -16,7 +16,7 @@ Public MustInherit Class CMFListing
             m_oListingCondition = oListingCondition
             resPromptLink = LoadResourceString(0, 26017, False)
             resResumePreviousListing = LoadResourceString(0, 26135, False)
-            resPromptFileName = LoadResourceString(0, 26386, False)
+            resPromptFileName = LoadResourceString(0, IDS_WEB_PROMPT_FILE_NAME, False)
             resRefresh = LoadResourceString(0, 26139, False)
         End If
     End Sub

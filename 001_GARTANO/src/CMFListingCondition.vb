@@ -248,12 +248,12 @@ Public Class CMFListingConditionQuickSearch
 
         ' One base flag is always set. The file-data and metadata bits are added only when those
         ' options are chosen.
-        Dim eFlags As MFilesAPI.MFFullTextSearchFlags = CType(131072, MFilesAPI.MFFullTextSearchFlags)
+        Dim eFlags As MFilesAPI.MFFullTextSearchFlags = MFilesAPI.MFFullTextSearchFlags.MFFullTextSearchFlagsTypeAllWords
         If m_bSearchFileData Then
-            eFlags = eFlags Or CType(536870912, MFilesAPI.MFFullTextSearchFlags)
+            eFlags = eFlags Or MFilesAPI.MFFullTextSearchFlags.MFFullTextSearchFlagsLookInFileData
         End If
         If m_bSearchMetadata Then
-            eFlags = eFlags Or CType(268435456, MFilesAPI.MFFullTextSearchFlags)
+            eFlags = eFlags Or MFilesAPI.MFFullTextSearchFlags.MFFullTextSearchFlagsLookInMetaData
         End If
 
         Dim oResults As MFilesAPI.ObjectSearchResults = Nothing
@@ -541,7 +541,7 @@ Public Class CMFListingConditionSubObjects
     End Function
 
     Public Overrides Function GetListingInfo(ByRef oSession As System.Web.SessionState.HttpSessionState) As String
-        Return LoadResourceString(0, 26398, False)
+        Return LoadResourceString(0, IDS_WEB_OBJECT_SUBOBJECTS, False)
     End Function
 
     Public Overrides ReadOnly Property ShowBackButton() As Boolean
