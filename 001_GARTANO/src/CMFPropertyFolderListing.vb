@@ -26,7 +26,7 @@ Public Class CMFPropertyFolderListing
     Private Function PrintNormalViewListing(ByRef szJavas As String) As String
         szJavas = szJavas & "</script>" & vbCrLf
         Dim szRet As String
-        Dim i, i1, i2, iIncrement As Integer
+        Dim i, iFirst, iLast, iIncrement As Integer
         Dim oListingCondition As CMFListingConditionPropertyFolders
 
         szRet = "<table width='100%' cellspacing='0' cellpadding='0' border='0'>"
@@ -42,16 +42,16 @@ Public Class CMFPropertyFolderListing
 
         ' Only column 0 can reverse the order. With three names the rows come out 1, 2, 3, or 3,
         ' 2, 1 when reversed. With no names both ranges are empty, so only the titles are written.
-        i1 = 1
-        i2 = m_oFolderNames.Count
+        iFirst = 1
+        iLast = m_oFolderNames.Count
         iIncrement = 1
         If bRevert = True Then
-            i1 = m_oFolderNames.Count
-            i2 = 1
+            iFirst = m_oFolderNames.Count
+            iLast = 1
             iIncrement = -1
         End If
 
-        For i = i1 To i2 Step iIncrement
+        For i = iFirst To iLast Step iIncrement
             szRet = szRet & PrintPropertyFolder(m_oFolderNames(i))
         Next
 
