@@ -305,7 +305,7 @@ Public Class CMFObjectListing
         Dim szTitle As String
         Dim szAttr As String
         Dim szIDsOfDocument As String
-        Dim szObjID As Integer = -1 ' not referencing only to one file ob all files
+        Dim iFileID As Integer = -1 ' not referencing only to one file ob all files
 
         ' Document title
         Dim szDocTitle As String = GetObjectNameAndOpenLink( _
@@ -316,7 +316,7 @@ Public Class CMFObjectListing
         ' Change document title to file if relevant
         If Not oDocEnumerator.IsDocument Then
             With CType(oDocEnumerator.Current, MFilesAPI.ObjectFile)
-                szObjID = .ID
+                iFileID = .ID
             End With
             With CType(oDocEnumerator.Current, MFilesAPI.ObjectFile)
                 szDocTitle = GetObjectFileNameAndOpenLink(CType(oDocEnumerator.Current, MFilesAPI.ObjectFile), 20, iRowID, True)
@@ -336,7 +336,7 @@ Public Class CMFObjectListing
         szAttr = szAttr & " " & szTitle
 
         ' Names of all sent attributes to the thumbnail
-        szIDsOfDocument = Helper.GenerateObjectIdentificationParameters(oDocEnumerator.Document, szObjID)
+        szIDsOfDocument = Helper.GenerateObjectIdentificationParameters(oDocEnumerator.Document, iFileID)
 
         ' Document title for <img> tag
         Dim szIMGTitle As String = szDocTitleFull
@@ -387,7 +387,7 @@ Public Class CMFObjectListing
 
         ' jmeno objektu ve stromove strukture
         Dim oDocumentEnumerator As CMFDocEnumerator
-        Dim oNewObject As MFilesAPI.ObjVer = CType(Session("SelectedObject"), MFilesAPI.ObjVer)
+        Dim oSelectedObject As MFilesAPI.ObjVer = CType(Session("SelectedObject"), MFilesAPI.ObjVer)
 
         oDocumentEnumerator = New CMFDocumentVersionDataEnumerator
         oDocumentEnumerator = GetDocumentVersionsEnumerator()
@@ -408,12 +408,12 @@ Public Class CMFObjectListing
                 bPrintDocumentStatus = False
             End If
 
-            If Not IsNothing(oNewObject) Then
+            If Not IsNothing(oSelectedObject) Then
                 ' Check if this is the selected object
                 oObjVer = oDocumentEnumerator.ObjVersion
-                If oNewObject.Type = oObjVer.Type _
-                And oNewObject.ID = oObjVer.ID _
-                And (Not IsCurrentListingShowHistory() Or oNewObject.Version = oObjVer.Version) Then
+                If oSelectedObject.Type = oObjVer.Type _
+                And oSelectedObject.ID = oObjVer.ID _
+                And (Not IsCurrentListingShowHistory() Or oSelectedObject.Version = oObjVer.Version) Then
                     szSelected = "'title_" & lNumRows & "'"
                     iSelected = lNumRows
                 End If
@@ -476,7 +476,7 @@ Public Class CMFObjectListing
         Dim szTitleOut As String = ""
 
         Dim oDocVer As MFilesAPI.ObjectVersion
-        oDocVer = CType(oObjEnumerator.Document, MFilesAPI.ObjectVersion)
+        oDocVer = oObjEnumerator.Document
 
         Dim szTitle As String = System.Web.HttpUtility.HtmlEncode(oDocVer.Title)
 
@@ -528,7 +528,7 @@ Public Class CMFObjectListing
 
             szTitle = GetObjectNameAndOpenLink(oObjEnumerator.Document, ObjectListingNameLength, iRowID, False)
 
-            szJavas = szJavas & GetJavas(oDocVer, CType(oDocVer.Files.Item(1), MFilesAPI.ObjectFile), bLatestVersion, iRowID)
+            szJavas = szJavas & GetJavas(oDocVer, oDocVer.Files.Item(1), bLatestVersion, iRowID)
 
             szJpg = GetIconByName(szObjVerType)
 
@@ -692,7 +692,7 @@ Public Class CMFObjectListing
         Dim szJavas As String = ""
 
         Dim bys() As Byte ' byte array
-        bys = CType(oDoc.ObjVer.Serialize(), Byte())
+        bys = oDoc.ObjVer.Serialize()
 
         ' Script sends the serialized object ID to the server which returns the serialized object during loading the object details
         Dim szObjIDSerialized As String
@@ -965,14 +965,14 @@ Public Class CMFObjectListing
         ' Round to the whole KBs
         Dim szSize As String = CStr(CLng(oFile.LogicalSize / 1024))
 
-        Dim iPom, iCnter As Integer
+        Dim iDigit, iCnter As Integer
         iCnter = 0
 
-        Dim szTmp As String = szSize
+        Dim szDigits As String = szSize
         szSize = ""
-        For iPom = Len(szTmp) - 1 To 0 Step -1
-            szSize = szTmp(iPom) & szSize
-            If (Len(szTmp) - iPom) Mod 3 = 0 And Not iPom = 0 Then
+        For iDigit = Len(szDigits) - 1 To 0 Step -1
+            szSize = szDigits(iDigit) & szSize
+            If (Len(szDigits) - iDigit) Mod 3 = 0 And Not iDigit = 0 Then
                 ' Put a space before each group of three digits, counted from the right
                 szSize = " " & szSize
             End If
@@ -1195,7 +1195,7 @@ Public Class CMFObjectListing
 
         bSingleFileVersion = False
         bMultiFileVersion = False
-        If oDocumentVersionData.ObjVer.Type = 0 And oDocumentVersionData.SingleFile Then
+        If oDocumentVersionData.ObjVer.Type = MFilesAPI.MFBuiltInObjectType.MFBuiltInObjectTypeDocument And oDocumentVersionData.SingleFile Then
             ' A file
             bSingleFileVersion = True
             bMultiFileVersion = False
@@ -1205,7 +1205,7 @@ Public Class CMFObjectListing
             If szExt <> "" Then
                 szOut = szOut & "." & szExt
             End If
-        ElseIf oDocumentVersionData.ObjVer.Type = 0 And Not oDocumentVersionData.SingleFile Then
+        ElseIf oDocumentVersionData.ObjVer.Type = MFilesAPI.MFBuiltInObjectType.MFBuiltInObjectTypeDocument And Not oDocumentVersionData.SingleFile Then
             ' A document
             bSingleFileVersion = False
             bMultiFileVersion = True
@@ -1238,7 +1238,7 @@ Public Class CMFObjectListing
                 ' Document with more files. For now, no open link exists for these documents.
                 szHref = "javascript:MFItemDoubleClicked(" & iRowID & ");"
                 szEncodedOpenLink = ""
-            ElseIf oDocumentVersionData.ObjVer.Type = 9 Then
+            ElseIf oDocumentVersionData.ObjVer.Type = MFilesAPI.MFBuiltInObjectType.MFBuiltInObjectTypeDocumentCollection Then
                 ' Object with link to proper object URL
                 ' Href i usually used for second mouse click caused by user
                 szHref = "javascript:MFItemDoubleClicked(" & iRowID & ");"
@@ -1310,17 +1310,17 @@ Public Class CMFObjectListing
     ''' -----------------------------------------------------------------------------
     Private Function GetIconByName(ByVal szName As String) As String
         szName = LCase(szName)
-        Dim res As String
-        res = CStr(Icons.Item(szName))
-        If String.IsNullOrEmpty(res) Then
+        Dim szIcon As String
+        szIcon = CStr(Icons.Item(szName))
+        If String.IsNullOrEmpty(szIcon) Then
             ' not any extension found - change to unknown.gif
-            res = CStr(Icons.Item("default"))
-            If String.IsNullOrEmpty(res) Then
+            szIcon = CStr(Icons.Item("default"))
+            If String.IsNullOrEmpty(szIcon) Then
                 ' not any default extension found
-                res = "IconIsMissing.gif"
+                szIcon = "IconIsMissing.gif"
             End If
         End If
-        Return res
+        Return szIcon
     End Function
 
     ''' ----------------------------------------------------------------------------
