@@ -118,20 +118,20 @@ Public Class CMFProperties
 
         ' Get the properties of the object.
         Dim oPVs As MFilesAPI.PropertyValues
-        Dim oFilesAndFolderMetadata As MFilesAPI.PropertyValuesForDisplay
-        oFilesAndFolderMetadata = oVault.ObjectPropertyOperations.GetPropertiesForDisplay(m_oObjVer, False)
-        Dim iObjectClassPropF As Integer = 1
-        Dim oObjectClassPVF As MFilesAPI.TypedValue = Nothing
+        Dim oPropsForDisplay As MFilesAPI.PropertyValuesForDisplay
+        oPropsForDisplay = oVault.ObjectPropertyOperations.GetPropertiesForDisplay(m_oObjVer, False)
+        Dim iIndex As Integer = 1
+        Dim oClassValue As MFilesAPI.TypedValue = Nothing
         'Create the PropertyValues collection
         'thus making the search for the required property values easier and independent of get order.
         oPVs = New MFilesAPI.PropertyValues
-        For iObjectClassPropF = 1 To oFilesAndFolderMetadata.Count
+        For iIndex = 1 To oPropsForDisplay.Count
 
             ' Get the class into a temporary variable.
-            If (oFilesAndFolderMetadata.Item(iObjectClassPropF).PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefClass) Then
-                oObjectClassPVF = oFilesAndFolderMetadata.Item(iObjectClassPropF).PropertyValue.TypedValue
+            If (oPropsForDisplay.Item(iIndex).PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefClass) Then
+                oClassValue = oPropsForDisplay.Item(iIndex).PropertyValue.TypedValue
             End If
-            oPVs.Add(-1, oFilesAndFolderMetadata.Item(iObjectClassPropF).PropertyValue)
+            oPVs.Add(-1, oPropsForDisplay.Item(iIndex).PropertyValue)
         Next
         Dim oPV As MFilesAPI.PropertyValue
         oPV = oVault.ObjectPropertyOperations.GetProperty(oObjVer, MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefSingleFileObject)
@@ -139,7 +139,7 @@ Public Class CMFProperties
         ' initial-value cache always hold it. IsSingleFile depends on it being present.
         oPVs.Add(-1, oPV)
 
-        m_oSelectedClass = New CMFClass(oObjectClassPVF, oVault)
+        m_oSelectedClass = New CMFClass(oClassValue, oVault)
 
         'Find out if the class is hidden or deleted.
         If (m_oSelectedClass.Hidden = True) Or (m_oSelectedClass.Deleted = True) Then
@@ -199,8 +199,8 @@ Public Class CMFProperties
         ' Determine which workflow and state was selected if any (this is done after the properties
         ' have been created since it modifies some of the properties used).
         Dim oWS As MFilesAPI.ObjectVersionWorkflowState
-        Dim aProp As System.Array
-        Dim aProp2 As System.Array
+        Dim aWorkflow As System.Array
+        Dim aState As System.Array
         Dim iWF As Integer
         Dim iState As Integer
 
@@ -210,18 +210,18 @@ Public Class CMFProperties
         iState = -1
 
         If Not oWS.Workflow.TypedValue.IsNULL Then
-            aProp = oWS.Workflow.TypedValue.Value
+            aWorkflow = oWS.Workflow.TypedValue.Value
             ' The lookup value is read as a two-dimensional array, and its (0,0) cell is taken as
             ' the workflow ID. A null value leaves -1.
-            iWF = CInt(aProp.GetValue(0, 0))
+            iWF = CInt(aWorkflow.GetValue(0, 0))
         End If
         ' The ID goes straight into the field rather than through SetWorkflowID, because that call
         ' would reset the state and comment just read from the vault and then pick the first state
         ' of the workflow.
         m_iWorkflowID = iWF
         If Not oWS.State.TypedValue.IsNULL Then
-            aProp2 = oWS.State.TypedValue.Value
-            iState = CInt(aProp2.GetValue(0, 0))
+            aState = oWS.State.TypedValue.Value
+            iState = CInt(aState.GetValue(0, 0))
         End If
         m_iWorkflowStateID = iState
 
