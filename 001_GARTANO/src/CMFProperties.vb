@@ -33,61 +33,61 @@ Public Class CMFProperties
         m_bPermissionDefined = False
 
         ' Initialize the propertyvalues to add.
-        Dim oPV As MFilesAPI.PropertyValues
-        oPV = New MFilesAPI.PropertyValues
-        Dim oPV2 As MFilesAPI.PropertyValue
+        Dim oPVs As MFilesAPI.PropertyValues
+        oPVs = New MFilesAPI.PropertyValues
+        Dim oPV As MFilesAPI.PropertyValue
 
         ' Set Name
-        oPV2 = New MFilesAPI.PropertyValue
-        oPV2.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefNameOrTitle
-        oPV2.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeText, "")
-        oPV.Add(0, oPV2)
+        oPV = New MFilesAPI.PropertyValue
+        oPV.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefNameOrTitle
+        oPV.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeText, "")
+        oPVs.Add(0, oPV)
 
         ' Set Created
-        oPV2 = New MFilesAPI.PropertyValue
-        oPV2.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefCreated
+        oPV = New MFilesAPI.PropertyValue
+        oPV.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefCreated
         ' Created and Last modified share this one timestamp.
         Dim vtDate As DateTime = Now()
-        oPV2.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeTimestamp, vtDate)
-        oPV.Add(0, oPV2)
+        oPV.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeTimestamp, vtDate)
+        oPVs.Add(0, oPV)
 
         ' Set Modified
-        oPV2 = New MFilesAPI.PropertyValue
-        oPV2.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefLastModified
-        oPV2.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeTimestamp, vtDate)
-        oPV.Add(0, oPV2)
+        oPV = New MFilesAPI.PropertyValue
+        oPV.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefLastModified
+        oPV.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeTimestamp, vtDate)
+        oPVs.Add(0, oPV)
 
         ' Set CreatedBy
-        oPV2 = New MFilesAPI.PropertyValue
-        oPV2.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefCreatedBy
-        oPV2.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeLookup, -1)
-        oPV.Add(0, oPV2)
+        oPV = New MFilesAPI.PropertyValue
+        oPV.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefCreatedBy
+        oPV.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeLookup, -1)
+        oPVs.Add(0, oPV)
 
         ' Set Class
-        oPV2 = New MFilesAPI.PropertyValue
-        oPV2.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefClass
-        oPV2.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeLookup, -1)
-        oPV.Add(0, oPV2)
+        oPV = New MFilesAPI.PropertyValue
+        oPV.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefClass
+        oPV.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeLookup, -1)
+        oPVs.Add(0, oPV)
 
         ' Set SingleFileObject
-        oPV2 = New MFilesAPI.PropertyValue
-        oPV2.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefSingleFileObject
-        oPV2.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeBoolean, bSingleFile)
-        oPV.Add(0, oPV2)
+        oPV = New MFilesAPI.PropertyValue
+        oPV.PropertyDef = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefSingleFileObject
+        oPV.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeBoolean, bSingleFile)
+        oPVs.Add(0, oPV)
 
         ' Initialize the object type and add the owner property if the type has an owner.
         m_objtype = oVault.ObjectTypeOperations.GetObjectType(iObjectType)
         ' Only object types with an owner type get an owner property. It starts as a null lookup.
         If m_objtype.HasOwnerType Then
             m_oOwnerObject = oVault.ObjectTypeOperations.GetObjectType(m_objtype.OwnerType)
-            oPV2 = New MFilesAPI.PropertyValue
-            oPV2.PropertyDef = m_oOwnerObject.OwnerPropertyDef
-            oPV2.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeLookup, Nothing)
-            oPV.Add(0, oPV2)
+            oPV = New MFilesAPI.PropertyValue
+            oPV.PropertyDef = m_oOwnerObject.OwnerPropertyDef
+            oPV.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeLookup, Nothing)
+            oPVs.Add(0, oPV)
         End If
 
         ' Convert the property values.
-        m_arrProperties = ConvertProperties(m_oSelectedClass, oPV, oVault)
+        m_arrProperties = ConvertProperties(m_oSelectedClass, oPVs, oVault)
 
         ' Initialize workflow
         SetWorkflowID(-1)
