@@ -995,22 +995,22 @@ Public Class CMFProperties
 
         Dim iIndex As Integer
 
-        Dim oReturnChild As Integer
-        oReturnChild = -1
+        Dim iReturnChild As Integer
+        iReturnChild = -1
 
         For iIndex = 0 To UBound(m_arrProperties)
 
             ' The first property owned by the given PropertyDef is returned. The result is -1 when
             ' there is none.
             If m_arrProperties(iIndex).GetOwner() = iOwnerPropDefID Then
-                oReturnChild = m_arrProperties(iIndex).GetPropDefID()
+                iReturnChild = m_arrProperties(iIndex).GetPropDefID()
                 ' There can be only one child.
                 Exit For
             End If
 
         Next iIndex
 
-        GetChild = oReturnChild
+        GetChild = iReturnChild
 
     End Function
 
@@ -1131,8 +1131,8 @@ Public Class CMFProperties
                 Dim arrPropTemp() As CMFProperty
                 ReDim arrPropTemp(-1)
 
-                Dim bMustAdd As Boolean
-                bMustAdd = False
+                Dim bAdded As Boolean
+                bAdded = False
 
                 For iIndex = 0 To UBound(m_arrProperties)
 
@@ -1142,14 +1142,14 @@ Public Class CMFProperties
                     If m_arrProperties(iIndex).GetPropDefID = iOwnerPropDefID Then
                         ReDim Preserve arrPropTemp(UBound(arrPropTemp) + 1)
                         arrPropTemp(UBound(arrPropTemp)) = oNewProperty
-                        bMustAdd = True
+                        bAdded = True
                     End If
                 Next iIndex
 
                 m_arrProperties = arrPropTemp
 
                 ' The parent must have been found.
-                If Not bMustAdd Then
+                If Not bAdded Then
                     Err.Raise(514, "GARTANO", "Not found")
                 End If
 
@@ -1166,14 +1166,14 @@ Public Class CMFProperties
                     Dim iIndex2 As Integer
                     iIndex2 = 0
 
-                    Dim bMustAdd As Boolean
-                    bMustAdd = False
+                    Dim bAdded As Boolean
+                    bAdded = False
 
                     For iIndex = 0 To UBound(m_arrProperties)
                         If m_arrProperties(iIndex).GetPropDefID() = iChildPropDefID Then
                             arrPropTemp(iIndex2) = oNewProperty
                             iIndex2 = iIndex2 + 1
-                            bMustAdd = True
+                            bAdded = True
                         End If
                         arrPropTemp(iIndex2) = m_arrProperties(iIndex)
                         iIndex2 = iIndex2 + 1
@@ -1182,7 +1182,7 @@ Public Class CMFProperties
                     m_arrProperties = arrPropTemp
 
                     ' The child must have been found.
-                    If Not bMustAdd Then
+                    If Not bAdded Then
                         Err.Raise(514, "GARTANO", "Not found")
                     End If
 
