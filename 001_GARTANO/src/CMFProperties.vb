@@ -380,7 +380,7 @@ Public Class CMFProperties
             Dim eUpdateType As MFilesAPI.MFUpdateType
             ' An update type of 0 is also kept when the PropertyDef is not found. Such properties
             ' are then returned by GetClientPropertyValues.
-            eUpdateType = 0
+            eUpdateType = MFilesAPI.MFUpdateType.MFUpdateTypeNormal
 
             ' Get the PropertyDef of the property.
             Dim oPropertyDef As MFilesAPI.PropertyDef
@@ -550,7 +550,7 @@ Public Class CMFProperties
         If Not IsNothing(oPropertyDef) Then
             ' Any non-zero automatic value type marks the property as having an automatic value.
             ' The parameter is passed on even when the type is 0.
-            If oPropertyDef.AutomaticValueType <> 0 Then
+            If oPropertyDef.AutomaticValueType <> MFilesAPI.MFAutomaticValueType.MFAutomaticValueTypeNone Then
                 bAutoValueExists = True
             End If
             szAutoValueParam = oPropertyDef.AutomaticValue
@@ -978,7 +978,7 @@ Public Class CMFProperties
         For iIndex = 0 To UBound(m_arrProperties)
 
             ' Only properties whose update type is 0 are sent back.
-            If m_arrProperties(iIndex).GetUpdateType() = 0 Then
+            If m_arrProperties(iIndex).GetUpdateType() = MFilesAPI.MFUpdateType.MFUpdateTypeNormal Then
                 ' Get the property value 
                 ' and add it to the output propvals.
                 oPropVal = m_arrProperties(iIndex).GetMFAPIPropertyValue()
