@@ -868,8 +868,7 @@ Public Class CMFProperties
         oVault = GetVault()
         Dim oObjType As MFilesAPI.ObjType
         oObjType = oVault.ObjectTypeOperations.GetObjectType(GetObjVer().Type)
-        Dim szName As String = oObjType.NameSingular
-        Return szName
+        Return oObjType.NameSingular
     End Function
 
     Public Function IsSingleFile() As Boolean
@@ -1338,9 +1337,6 @@ Public Class CMFProperties
             If oStates.Count > 0 Then
                 bFirstSelectableState = oStates.Item(1).Selectable
             End If
-
-            Dim iStateAdmin As Integer
-            iStateAdmin = -1
 
             ' Check only the first state.
             If bFirstSelectableState Then
