@@ -60,12 +60,12 @@ Public MustInherit Class CMFProperty
     ''' Must run before any rendering. It records automatic-value and new-object flags and decides
     ''' EditAccess.
     ''' </summary>
-    Public Sub Initialize(ByVal bAutoamticValue As Boolean, _
+    Public Sub Initialize(ByVal bAutomaticValue As Boolean, _
         ByVal szAutomaticValue As String, _
         ByVal bManualProperty As Boolean, _
         ByVal bNewDocument As Boolean)
 
-        m_bAutomaticValue = bAutoamticValue
+        m_bAutomaticValue = bAutomaticValue
         m_szAutomaticValue = szAutomaticValue
         m_bNewManualProperty = bManualProperty
         m_bNewDocument = bNewDocument
@@ -75,17 +75,17 @@ Public MustInherit Class CMFProperty
         ' lists below can only take it away, never grant it.
         m_bEditAccess = m_oOwner.GetVault().SessionInfo.CheckPropertyDefAccess( _
             oPropDef.AccessControlList, MFilesAPI.MFPropertyDefAccess.MFPropertyDefAccessEdit)
-        Dim eObjType As MFilesAPI.ObjType = m_oOwner.GetObjType()
+        Dim oObjType As MFilesAPI.ObjType = m_oOwner.GetObjType()
         ' The first version of a checked-out object is treated as a creation, so the insert
         ' read-only list applies. VB And/Or evaluate both sides, so GetObjVer() is called even
         ' when bNewDocument is True.
         If bNewDocument Or (m_oOwner.CheckedOut And m_oOwner.GetObjVer().Version = 1) Then
-            Dim oReadOnlyPropertiesOnCreate As MFilesAPI.IDs = eObjType.ReadOnlyPropertiesDuringInsert
+            Dim oReadOnlyPropertiesOnCreate As MFilesAPI.IDs = oObjType.ReadOnlyPropertiesDuringInsert
             If Helper.DoesIDExist(m_iPropDefID, oReadOnlyPropertiesOnCreate) Then
                 m_bEditAccess = False
             End If
         Else
-            Dim oReadOnlyPropertiesOnUpdate As MFilesAPI.IDs = eObjType.ReadOnlyPropertiesDuringUpdate
+            Dim oReadOnlyPropertiesOnUpdate As MFilesAPI.IDs = oObjType.ReadOnlyPropertiesDuringUpdate
             If Helper.DoesIDExist(m_iPropDefID, oReadOnlyPropertiesOnUpdate) Then
                 m_bEditAccess = False
             End If
