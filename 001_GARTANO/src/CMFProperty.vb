@@ -99,7 +99,7 @@ Public MustInherit Class CMFProperty
         Dim iOwner As Integer = -1
         ' Property 106 is the classification case: the owner comes from
         ' GetAutomaticFilteringOwner, which is -1 in this class unless a subclass overrides it.
-        If m_iOwnerPropDefID = -106 Then
+        If m_iOwnerPropDefID = m_oOwner.PSEUDOPROPERTYDEF_AUTO Then
             ' Classification is only time when displayed object differs from owner of the property
             iOwner = GetAutomaticFilteringOwner()
         Else
