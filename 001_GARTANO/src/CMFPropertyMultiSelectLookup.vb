@@ -312,13 +312,13 @@ Public Class CMFPropertyMultiSelectLookup
 					Dim oHiddenItem As CMFSelectedValueListItem = Me.Value(iIndex2)
 
 					If oHiddenItem.Hidden Then
-						oDropDownList.Items.Add(New ListItem(Helper.LoadResourceString(0, 26991, False), oHiddenItem.ValueListItemID))
+						oDropDownList.Items.Add(New ListItem(Helper.LoadResourceString(0, IDS_WEB_VALUE_LIST_ITEM_HIDDEN, False), oHiddenItem.ValueListItemID))
 						oDropDownList.SelectedValue = oHiddenItem.ValueListItemID
 					ElseIf oHiddenItem.Deleted Then
 						Dim iOtherValueListItem As Integer = oHiddenItem.ValueListItemID
 						Dim sDeleted As String
 						Dim sDeletedText As String
-						sDeleted = Helper.LoadResourceString(0, 27049, False)
+						sDeleted = Helper.LoadResourceString(0, IDS_DELETED, False)
 						sDeletedText = oHiddenItem.DisplayName & " " & sDeleted
 						oDropDownList.Items.Add(New ListItem(sDeletedText, iOtherValueListItem))
 						oDropDownList.SelectedValue = iOtherValueListItem

@@ -232,13 +232,13 @@ Public Class CMFPropertyLookup
 				Dim oCMFSelectedValueListItem As CMFSelectedValueListItem
 				oCMFSelectedValueListItem = CType(Me.Value(0), CMFSelectedValueListItem)
 				If oCMFSelectedValueListItem.Hidden = True Then
-					oDropDownList.Items.Add(New System.Web.UI.WebControls.ListItem(Helper.LoadResourceString(0, 26991, False), CStr(oCMFSelectedValueListItem.ValueListItemID)))
+					oDropDownList.Items.Add(New System.Web.UI.WebControls.ListItem(Helper.LoadResourceString(0, IDS_WEB_VALUE_LIST_ITEM_HIDDEN, False), CStr(oCMFSelectedValueListItem.ValueListItemID)))
 					oDropDownList.SelectedValue = CStr(oCMFSelectedValueListItem.ValueListItemID)
 				ElseIf oCMFSelectedValueListItem.Deleted = True Then
 					Dim iValueListItemID As Integer
 					iValueListItemID = oCMFSelectedValueListItem.ValueListItemID
 					Dim szMark As String
-					szMark = Helper.LoadResourceString(0, 27049, False)
+					szMark = Helper.LoadResourceString(0, IDS_DELETED, False)
 					Dim szText As String
 					szText = oCMFSelectedValueListItem.DisplayName & " " & szMark
 					oDropDownList.Items.Add(New System.Web.UI.WebControls.ListItem(szText, CStr(iValueListItemID)))
