@@ -257,7 +257,7 @@ Public MustInherit Class CMFPropertyLookupBase
         Dim oSearchConditions As SearchConditions = New SearchConditions
         Dim oSearchCondition As SearchCondition = New SearchCondition
         oSearchCondition.ConditionType = MFConditionType.MFConditionTypeEqual
-        oSearchCondition.Expression.DataPropertyValuePropertyDef = 1
+        oSearchCondition.Expression.DataPropertyValuePropertyDef = MFValueListItemPropertyDef.MFValueListItemPropertyDefID
         oSearchCondition.TypedValue.SetValue(MFDataType.MFDatatypeInteger, iValueListItemID)
 
         oSearchConditions.Add(-1, oSearchCondition)

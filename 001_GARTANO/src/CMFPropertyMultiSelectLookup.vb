@@ -184,7 +184,7 @@ Public Class CMFPropertyMultiSelectLookup
 				Else
 					oSearchCondition = New SearchCondition()
 					oSearchCondition.ConditionType = MFConditionType.MFConditionTypeEqual
-					oSearchCondition.Expression.DataPropertyValuePropertyDef = 3
+					oSearchCondition.Expression.DataPropertyValuePropertyDef = MFValueListItemPropertyDef.MFValueListItemPropertyDefOwner
 					oSearchCondition.TypedValue.SetValue(MFDataType.MFDatatypeMultiSelectLookup, iSelectedValueListItemIDs)
 				End If
 

@@ -151,7 +151,7 @@ Public Class CMFPropertyLookup
 				Else
 					Dim oSearchCondition As New MFilesAPI.SearchCondition
 					oSearchCondition.ConditionType = MFilesAPI.MFConditionType.MFConditionTypeEqual
-					oSearchCondition.Expression.DataPropertyValuePropertyDef = 3
+					oSearchCondition.Expression.DataPropertyValuePropertyDef = MFilesAPI.MFValueListItemPropertyDef.MFValueListItemPropertyDefOwner
 					oSearchCondition.TypedValue.SetValue(MFilesAPI.MFDataType.MFDatatypeMultiSelectLookup, iValueListItemIDsTemp)
 					oSearchConditions.Add(0, oSearchCondition)
 				End If
