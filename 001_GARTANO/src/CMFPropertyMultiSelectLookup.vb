@@ -153,8 +153,8 @@ Public Class CMFPropertyMultiSelectLookup
 		Dim oSearchCondition As SearchCondition = Nothing
 		Dim bUsingOwner As Boolean = False
 		Dim iOwner As Integer = GetOwner()
-		Dim dicKeepIndexes As New Dictionary(Of Integer, CMFSelectedValueListItem)
-		Dim dicUnselectIndexes As New Dictionary(Of Integer, CMFSelectedValueListItem)
+		Dim dicRemovedValues As New Dictionary(Of Integer, CMFSelectedValueListItem)
+		Dim dicNewValues As New Dictionary(Of Integer, CMFSelectedValueListItem)
 
 		If iOwner <> -1 And Not IsNothing(m_oOwner.GetProperty(GetOwner())) And Me.EditAccess Then
 			bUsingOwner = True
@@ -200,7 +200,7 @@ Public Class CMFPropertyMultiSelectLookup
 				' With an empty owner, every slot is cleared and the owner items are reset to an
 				' empty array.
 				For iIndex As Integer = 0 To UBound(Me.Value)
-					AssignValueOnIndex(iIndex, Nothing, dicUnselectIndexes, dicKeepIndexes)
+					AssignValueOnIndex(iIndex, Nothing, dicNewValues, dicRemovedValues)
 				Next
 				' Remove hidden fields of previously uppropagated owner as the owner is now NULL
 				RemoveHiddenFields()
@@ -240,7 +240,7 @@ Public Class CMFPropertyMultiSelectLookup
 					' filter string, so an item must satisfy both.
 					oValueListItemSearches.Add(0, oSearchCondition)
 				Else
-					AssignValueOnIndex(iIndex2, Nothing, dicUnselectIndexes, dicKeepIndexes)
+					AssignValueOnIndex(iIndex2, Nothing, dicNewValues, dicRemovedValues)
 					m_arrFilters(iIndex2) = "*"
 				End If
 			End If
@@ -325,7 +325,7 @@ Public Class CMFPropertyMultiSelectLookup
 					Else
 						'This can happen when an object is being deleted and the display name and ID are found on the object but the valuelistitem no longer exists.
 						' Read-only rendering keeps the stored value: only an editable value is cleared.
-						If EditAccess Then AssignValueOnIndex(iIndex2, Nothing, dicUnselectIndexes, dicKeepIndexes)
+						If EditAccess Then AssignValueOnIndex(iIndex2, Nothing, dicNewValues, dicRemovedValues)
 					End If
 				End If
 			End If
@@ -431,21 +431,21 @@ Public Class CMFPropertyMultiSelectLookup
 
 			Dim szValueAfter As String = szValue
 
-			Dim dicKeepIndexes As New Dictionary(Of Integer, CMFSelectedValueListItem)
-			Dim dicUnkeepIndexes As New Dictionary(Of Integer, CMFSelectedValueListItem)
+			Dim dicRemovedValues As New Dictionary(Of Integer, CMFSelectedValueListItem)
+			Dim dicNewValues As New Dictionary(Of Integer, CMFSelectedValueListItem)
 
 			' The comparison is on ID strings. An unchanged post leaves both dictionaries empty
 			' but still reaches SelectedItemsChanged.
 			If Not szValueBefore = szValueAfter Then
 				If szValueAfter = "" Then
 					' value was selected and a *null* value is being selected now
-					AssignValueOnIndex(iIndex, Nothing, dicUnkeepIndexes, dicKeepIndexes)
+					AssignValueOnIndex(iIndex, Nothing, dicNewValues, dicRemovedValues)
 				Else
 
 					' Only the ID is known from the form. The display name is empty and the
 					' version is -1.
 					Dim oSelectedValueListItem As New CMFSelectedValueListItem(CInt(szValueAfter), "", -1, False, Me.GetValueListID(), False)
-					AssignValueOnIndex(iIndex, oSelectedValueListItem, dicUnkeepIndexes, dicKeepIndexes)
+					AssignValueOnIndex(iIndex, oSelectedValueListItem, dicNewValues, dicRemovedValues)
 				End If
 
 				If bNullValueBefore Then
@@ -453,7 +453,7 @@ Public Class CMFPropertyMultiSelectLookup
 				End If
 			End If
 
-			SelectedItemsChanged(dicUnkeepIndexes, dicKeepIndexes)
+			SelectedItemsChanged(dicNewValues, dicRemovedValues)
 		End If
 		SetValueFromForm = True
 	End Function
