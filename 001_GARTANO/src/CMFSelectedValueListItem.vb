@@ -17,7 +17,7 @@ Partial Public Class CMFSelectedValueListItem
         ByVal iValueListID As Integer, _
         ByVal bHidden As Boolean)
         ' This delegates with item ID 0.
-        Me.New(CType(0, Integer), oTypedValue, iValueListID, bHidden)
+        Me.New(0, oTypedValue, iValueListID, bHidden)
     End Sub
 
     ''' <summary>
@@ -50,50 +50,38 @@ Partial Public Class CMFSelectedValueListItem
 
     Public ReadOnly Property Deleted() As Boolean
         Get
-            Dim bResult As Boolean
-            bResult = m_bDeleted
-            Return bResult
+            Return m_bDeleted
         End Get
     End Property
 
     Public ReadOnly Property DisplayName() As String
         Get
-            Dim szResult As String
-            szResult = m_szDisplayName
-            Return szResult
+            Return m_szDisplayName
         End Get
     End Property
 
     Public ReadOnly Property ValueListID() As String
         Get
-            Dim szResult As String
             ' The ID is stored as an Integer but returned as text, for example 101 as "101".
-            szResult = CStr(m_iValueListID)
-            Return szResult
+            Return CStr(m_iValueListID)
         End Get
     End Property
 
     Public ReadOnly Property Hidden() As Boolean
         Get
-            Dim bResult As Boolean
-            bResult = m_bHidden
-            Return bResult
+            Return m_bHidden
         End Get
     End Property
 
     Public ReadOnly Property TargetVersion() As Integer
         Get
-            Dim lResult As Integer
-            lResult = m_lTargetVersion
-            Return lResult
+            Return m_lTargetVersion
         End Get
     End Property
 
     Public ReadOnly Property ValueListItemID() As Integer
         Get
-            Dim lResult As Integer
-            lResult = m_lValueListItemID
-            Return lResult
+            Return m_lValueListItemID
         End Get
     End Property
 
