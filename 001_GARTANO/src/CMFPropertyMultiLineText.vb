@@ -18,11 +18,11 @@ Public Class CMFPropertyMultiLineText
 
     Protected Overrides Function GetValueForMFilesAPIPropertyValue() As MFilesAPI.TypedValue
         Dim oVal As New TypedValue
-        Dim sDate As Object = Nothing
+        Dim sText As Object = Nothing
         ' Empty text is written as a typed NULL, not as an empty string.
         If Not Me.IsNULL Then
-            sDate = CStr(GetValue())
-            oVal.SetValue(MFDataType.MFDatatypeMultiLineText, sDate)
+            sText = CStr(GetValue())
+            oVal.SetValue(MFDataType.MFDatatypeMultiLineText, sText)
         Else
             oVal.SetValueToNULL(MFilesAPI.MFDataType.MFDatatypeMultiLineText)
         End If
