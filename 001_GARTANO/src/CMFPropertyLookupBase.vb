@@ -133,11 +133,9 @@ Public MustInherit Class CMFPropertyLookupBase
         Dim arrListItems As Array
         Dim lCounter As Integer = 0
         Dim lstSelectedItems As New List(Of CMFSelectedValueListItem)
-        Dim oValue As Object
 
         arrListItems = CType(Value, Array)
         For lCounter = 0 To UBound(arrListItems)
-            oValue = arrListItems(lCounter)
             If Not IsNothing(arrListItems(lCounter)) Then
                 oSelectedItem = arrListItems(lCounter)
                 lstSelectedItems.Add(oSelectedItem)
