@@ -295,7 +295,7 @@ Public Class CMFPropertyLookup
 		End If
 
 		Dim szValueListItemID As String
-		szValueListItemID = CStr(szValue)
+		szValueListItemID = szValue
 
 		If szExistingValueListItemID <> szValueListItemID Then
 			If szValueListItemID = "" Then
