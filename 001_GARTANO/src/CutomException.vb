@@ -18,7 +18,7 @@ Public Class AuthenticationFailedException
     ''' </summary>
     Public Overrides ReadOnly Property Message() As String
         Get
-            Return LoadResourceString(0, 20026, False)
+            Return LoadResourceString(0, IDS_E_MFILES_AUTHENTICATION_FAILED, False)
         End Get
     End Property
 End Class
@@ -50,7 +50,7 @@ Public Class UnknownVaultException
 
     Public Overrides ReadOnly Property Message() As String
         Get
-            Return LoadResourceString(0, 20032, False)
+            Return LoadResourceString(0, IDS_E_MFILES_UNKNOWN_VAULT, False)
         End Get
     End Property
 
