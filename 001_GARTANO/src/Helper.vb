@@ -978,36 +978,36 @@ End Enum
 
     Public Function GetViewID(ByVal szName As String) As Integer
         Select Case szName
-            Case "CollectionMembers"
-                Return -1
+            Case VIEW_COLLECTION_MEMBERS
+                Return PSEUDO_VIEW_COLLECTION_MEMBERS
 
-            Case "MFD"
-                Return -7
+            Case VIEW_MFD_DOCUMENT_FILES
+                Return PSEUDO_VIEW_MFD_DOCUMENT_FILES
 
-            Case "PropertyFolder"
-                Return -2
+            Case VIEW_PROPERTY_FOLDER
+                Return PSEUDO_VIEW_PROPERTY_FOLDER
 
-            Case "QuickSearch"
-                Return -3
+            Case VIEW_QUICK_SEARCH
+                Return PSEUDO_VIEW_QUICK_SEARCH
 
-            Case "Relationships"
-                Return -4
+            Case VIEW_RELATIONSHIPS
+                Return PSEUDO_VIEW_RELATIONSHIPS
 
-            Case "SearchString"
-                Return -5
+            Case VIEW_SEARCH_STRING
+                Return PSEUDO_VIEW_SEARCH_STRING
 
-            Case "ShowHistory"
-                Return -6
+            Case VIEW_SHOW_HISTORY
+                Return PSEUDO_VIEW_SHOW_HISTORY
 
-            Case "SubObjects"
-                Return -8
+            Case VIEW_SUBOBJECTS
+                Return PSEUDO_VIEW_SUBOBJECTS
 
-            Case "TraditionalFolder"
-                Return -9
+            Case VIEW_TRADITIONAL_FOLDER
+                Return PSEUDO_VIEW_TRADITIONAL_FOLDER
         End Select
 
         ' Names not listed above give -314.
-        Return -314
+        Return PSEUDO_VIEW_NULL
     End Function
 
 #Region "VAULT_SETTINGS"
