@@ -41,7 +41,7 @@ Public Class VaultSettings
     End Get
   End Property
   Public Sub LoadDefaultSettingsFromRegistry(ByVal regSiteRoot As Microsoft.Win32.RegistryKey)
-    Dim vs As ViewSettings = m_dicViewSettings(-1)
+    Dim vs As ViewSettings = m_dicViewSettings(GARTANO.ViewSettings.DEFAULT_VIEW_SETTINGS)
     ReadViewSettingsFromKey(vs, regSiteRoot)
 
     If (CStr(regSiteRoot.GetValue("ShowViewIDs")) = "1") Then
@@ -67,7 +67,7 @@ Public Class VaultSettings
       Return m_dicViewSettings(iView)
     End If
 
-    Return m_dicViewSettings(-1)
+    Return m_dicViewSettings(GARTANO.ViewSettings.DEFAULT_VIEW_SETTINGS)
   End Function
   Public Function Clone(ByVal szGUID As String) As VaultSettings
     Dim vaultsettingsCopy As VaultSettings = New VaultSettings(szGUID)
@@ -86,7 +86,7 @@ Public Class VaultSettings
       Dim viewKey As RegistryKey = viewsRoot.OpenSubKey(sViewName, False)
 
       If (sViewName = "Default") Then
-        Dim viewsettings As ViewSettings = m_dicViewSettings(-1)
+        Dim viewsettings As ViewSettings = m_dicViewSettings(GARTANO.ViewSettings.DEFAULT_VIEW_SETTINGS)
         ReadViewSettingsFromKey(viewsettings, viewKey)
       Else
         Dim iViewID As Int32 = -1
@@ -95,7 +95,7 @@ Public Class VaultSettings
         Catch ex As FormatException
           iViewID = GARTANO.Helper.GetViewID(sViewName)
         End Try
-        If (iViewID <> -314) Then
+        If (iViewID <> PSEUDO_VIEW_NULL) Then
           Dim viewsettings As ViewSettings = New ViewSettings(iViewID)
           ReadViewSettingsFromKey(viewsettings, viewKey)
           m_dicViewSettings.Add(viewsettings.ViewID, viewsettings)

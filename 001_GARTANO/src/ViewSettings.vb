@@ -1,6 +1,6 @@
 Public Class ViewSettings
   Public Const DEFAULT_VIEW_SETTINGS As Integer = -1
-  Private m_iViewID As Integer = -1
+  Private m_iViewID As Integer = DEFAULT_VIEW_SETTINGS
   Private m_bShowObjectSize As Boolean = True
   Private m_bShowObjectState As Boolean = True
   Private m_listAdditionalVisibleColumns As List(Of Int64) = New List(Of Int64)
