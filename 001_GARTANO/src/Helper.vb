@@ -1029,11 +1029,11 @@ End Enum
                 oVaultSettings = dicVaultsSettings.Item(szVaultGuid)
             Else
                 'fallback
-                oVaultSettings = dicVaultsSettings.Item("DEFAULT_GUID")
+                oVaultSettings = dicVaultsSettings.Item(VaultSettings.DEFAULT_VAULT_SETTINGS)
             End If
         Else
             'fallback
-            oVaultSettings = dicVaultsSettings.Item("DEFAULT_GUID")
+            oVaultSettings = dicVaultsSettings.Item(VaultSettings.DEFAULT_VAULT_SETTINGS)
         End If
 
         Return oVaultSettings
