@@ -587,7 +587,7 @@ End Enum
     ''' </summary>
     Public Function InitializeMFilesAPI(ByRef oApplication As HttpApplicationState, ByRef oSession As HttpSessionState, ByRef mfauthtype As MFilesAPI.MFAuthType, ByRef szUserName As String, ByRef szPassword As String, ByRef szDomain As String) As MFilesAPI.MFServerConnection
 
-        Dim iNextPhase As MFilesAPI.MFServerConnection
+        Dim iLoginResult As MFilesAPI.MFServerConnection
 
         Dim szPostfix As String
         ' The host name plus "-WWW" is passed to Connect as the postfix.
@@ -597,12 +597,12 @@ End Enum
         Dim oApp As MFilesAPI.MFilesServerApplication
         oApp = oSession("oApplication")
 
-        iNextPhase = oApp.Connect(mfauthtype, szUserName, szPassword, szDomain, oApplication("ProtocolSequence"), oApplication("Server"), oApplication("Endpoint"), szPostfix, True)
+        iLoginResult = oApp.Connect(mfauthtype, szUserName, szPassword, szDomain, oApplication("ProtocolSequence"), oApplication("Server"), oApplication("Endpoint"), szPostfix, True)
 
         oSession("szUserName") = szUserName
         oSession("enumAuthType") = mfauthtype
 
-        Return iNextPhase
+        Return iLoginResult
     End Function
 
     ''' <summary>
