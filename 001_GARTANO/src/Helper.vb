@@ -333,10 +333,7 @@ End Enum
             iID = oObjVer.ID
             iVer = oObjVer.Version
         Else
-            Dim oTmpObject As Object
-            oTmpObject = rRequest.QueryString("objtype")
-
-            If IsNumeric(oTmpObject) Then
+            If IsNumeric(rRequest.QueryString("objtype")) Then
                 iType = CInt(rRequest.QueryString("objtype"))
             End If
 
