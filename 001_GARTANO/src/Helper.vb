@@ -436,16 +436,16 @@ End Enum
         Dim i As Integer
 
         For i = 0 To UBound(arrFileNames)
-            Dim sz As String = arrFileNames(i)
+            Dim szFileName As String = arrFileNames(i)
             Dim iIndex As Integer
-            iIndex = Math.Max(InStrRev(sz, "\"), InStrRev(sz, "/"))
+            iIndex = Math.Max(InStrRev(szFileName, "\"), InStrRev(szFileName, "/"))
             If iIndex <> 0 Then
-                sz = Mid(sz, iIndex + 1)
-                iIndex = InStrRev(sz, ".")
+                szFileName = Mid(szFileName, iIndex + 1)
+                iIndex = InStrRev(szFileName, ".")
                 If iIndex <> 0 Then
                     Dim szTitle As String
-                    szTitle = LCase(Left(sz, iIndex - 1))
-                    dicIcons.Item(szTitle) = "Icons/" & szFolder & "/" & sz
+                    szTitle = LCase(Left(szFileName, iIndex - 1))
+                    dicIcons.Item(szTitle) = "Icons/" & szFolder & "/" & szFileName
                 End If
             End If
         Next
