@@ -218,7 +218,7 @@ Public Class [Global]
 
             oVaultConfigKey = oRegistryKey.OpenSubKey("Vaults")
 
-            Dim oVaultId As VaultSettings
+            Dim oVaultSettings As VaultSettings
             oVaultSettingsCollection = New Dictionary(Of String, VaultSettings)
 
             ' Site-level defaults are loaded first. Each vault subkey then starts from a clone of
@@ -231,13 +231,13 @@ Public Class [Global]
                 Dim aszVaults() As String = oVaultConfigKey.GetSubKeyNames
 
                 For Each szGuid As String In aszVaults
-                    oVaultId = oDefaultVaultSettings.Clone(szGuid)
+                    oVaultSettings = oDefaultVaultSettings.Clone(szGuid)
                     oVaultSpecificKey = oVaultConfigKey.OpenSubKey(szGuid)
-                    oVaultId.LoadFromRegistry(oVaultSpecificKey)
+                    oVaultSettings.LoadFromRegistry(oVaultSpecificKey)
                     oVaultSpecificKey.Close()
                     ' Dictionary.Add throws on a repeated key. No vault subkey may therefore carry
                     ' the GUID the defaults are added under after the loop.
-                    oVaultSettingsCollection.Add(oVaultId.GUID, oVaultId)
+                    oVaultSettingsCollection.Add(oVaultSettings.GUID, oVaultSettings)
                 Next
                 oVaultConfigKey.Close()
             End If
