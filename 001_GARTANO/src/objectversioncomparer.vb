@@ -15,41 +15,41 @@ Public Class ObjectVersionComparer
 
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements System.Collections.IComparer.Compare
         ' Create comparable object versions
-        Dim oObjVer_second As ObjVer = DirectCast(x, ObjVer)
-        Dim oObjVer_third As ObjVer = DirectCast(y, ObjVer)
-        Dim CompareByType As Integer
+        Dim oLeftObjVer As ObjVer = DirectCast(x, ObjVer)
+        Dim oRightObjVer As ObjVer = DirectCast(y, ObjVer)
+        Dim iResult As Integer
 
         ' Compare by object type
-        If oObjVer_second.Type < oObjVer_third.Type Then
-            CompareByType = -1
-        ElseIf oObjVer_second.Type = oObjVer_third.Type Then
-            CompareByType = 0
+        If oLeftObjVer.Type < oRightObjVer.Type Then
+            iResult = -1
+        ElseIf oLeftObjVer.Type = oRightObjVer.Type Then
+            iResult = 0
         Else
-            CompareByType = 1
+            iResult = 1
         End If
 
         ' Compare by object ID
-        If CompareByType = 0 Then
-            If oObjVer_second.ID < oObjVer_third.ID Then
-                CompareByType = -1
-            ElseIf oObjVer_second.ID = oObjVer_third.ID Then
-                CompareByType = 0
+        If iResult = 0 Then
+            If oLeftObjVer.ID < oRightObjVer.ID Then
+                iResult = -1
+            ElseIf oLeftObjVer.ID = oRightObjVer.ID Then
+                iResult = 0
             Else
-                CompareByType = 1
+                iResult = 1
             End If
         End If
 
         ' Compare by object version
-        If CompareByType = 0 Then
-            If oObjVer_second.Version < oObjVer_third.Version Then
-                CompareByType = -1
-            ElseIf oObjVer_second.Version = oObjVer_third.Version Then
-                CompareByType = 0
+        If iResult = 0 Then
+            If oLeftObjVer.Version < oRightObjVer.Version Then
+                iResult = -1
+            ElseIf oLeftObjVer.Version = oRightObjVer.Version Then
+                iResult = 0
             Else
-                CompareByType = 1
+                iResult = 1
             End If
         End If
-        Compare = CompareByType
+        Compare = iResult
 
     End Function
 
