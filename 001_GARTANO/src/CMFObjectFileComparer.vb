@@ -16,11 +16,11 @@ Public Class CMFObjectFileComparer
        End Sub
 
        Public Function Compare(ByVal oLeftDoc As ObjectFile, ByVal oRightDoc As ObjectFile) As Integer Implements IObjectFileComparer.Compare
-              Dim objectValue1 As Object = GetValueOfObject(oLeftDoc)
-              Dim objectValue2 As Object = GetValueOfObject(oRightDoc)
+              Dim oLeftValue As Object = GetValueOfObject(oLeftDoc)
+              Dim oRightValue As Object = GetValueOfObject(oRightDoc)
               Dim iCompare As Integer = 0
 
-              iCompare = CompareProtected(objectValue1, objectValue2)
+              iCompare = CompareProtected(oLeftValue, oRightValue)
 
               ' Descending order negates the ascending result, so equal values stay equal.
               If (IsDescending) Then
@@ -32,15 +32,15 @@ Public Class CMFObjectFileComparer
 
        Private Function GetValueOfObject(ByRef oDocFile As ObjectFile) As Object
               Dim objectValue As Object = Nothing
-              Dim title As String = Nothing
+              Dim szValue As String = Nothing
 
               If Column = COLUMN_TITLE Then
 
                      ' 获得标题
-                     title = oDocFile.Title
+                     szValue = oDocFile.Title
                      ' Joins name and extension, e.g. "report" and "pdf" give "report.pdf".
-                     title += "."
-                     title += oDocFile.Extension
+                     szValue += "."
+                     szValue += oDocFile.Extension
 
               ElseIf Column = COLUMN_VERSION Then
 
@@ -56,7 +56,7 @@ Public Class CMFObjectFileComparer
 
                      ' Without a listing condition the value stays Nothing.
                      If (ListingCondition IsNot Nothing) Then
-                            title = ListingCondition.GetDocumentVersionStatus(m_oDocVerData)
+                            szValue = ListingCondition.GetDocumentVersionStatus(m_oDocVerData)
                      End If
 
               Else
@@ -70,9 +70,9 @@ Public Class CMFObjectFileComparer
               End If
 
               ' Only the title and status columns set a string, which is trimmed before comparing.
-              If (Not IsNothing(title)) Then
-                     title = title.Trim
-                     objectValue = title
+              If (Not IsNothing(szValue)) Then
+                     szValue = szValue.Trim
+                     objectValue = szValue
               End If
 
               GetValueOfObject = objectValue
