@@ -14,9 +14,9 @@ Public Class ObjectProperties
         Return DirectCast(m_dicObjectProperties.Item(oObjVer), MFilesAPI.PropertyValues)
     End Function
 
-    Public Sub AddProperties(ByVal oObjVer As MFilesAPI.ObjectVersion, ByRef oPropertyValues As MFilesAPI.PropertyValues)
+    Public Sub AddProperties(ByVal oObjectVersion As MFilesAPI.ObjectVersion, ByRef oPropertyValues As MFilesAPI.PropertyValues)
         ' Hashtable.Add throws if the same version is already cached.
-        m_dicObjectProperties.Add(oObjVer.ObjVer, oPropertyValues)
+        m_dicObjectProperties.Add(oObjectVersion.ObjVer, oPropertyValues)
     End Sub
 
     Public Function GetPropertyOfObject(ByRef oObjVer As MFilesAPI.ObjVer, ByVal iPropID As Integer) As MFilesAPI.PropertyValue
