@@ -33,7 +33,7 @@ Public Class CMFDocumentFileEnumerator
     Get
       If (Not (IsNothing(m_oDocumentFiles))) Then
         If (m_iIndex <= m_oDocumentFiles.Count) Then
-          Return CType(m_oDocumentFiles(m_iIndex), MFilesAPI.ObjectFile)
+          Return m_oDocumentFiles(m_iIndex)
         Else
           Return Nothing
         End If
@@ -52,14 +52,11 @@ Public Class CMFDocumentFileEnumerator
     End Get
   End Property
   Public Overrides Function GetDocumentFilesEnumerator() As CMFDocumentFileEnumerator
-    Dim cDocumentFileEnumerator As CMFDocumentFileEnumerator = New CMFDocumentFileEnumerator(m_oDocumentFiles, m_oDocumentVersionData)
-
-    Return cDocumentFileEnumerator
+    Return New CMFDocumentFileEnumerator(m_oDocumentFiles, m_oDocumentVersionData)
   End Function
   Public Overrides ReadOnly Property IsDocument() As Boolean
     Get
-      Dim bValue As Boolean = False
-      Return bValue
+      Return False
     End Get
   End Property
   Public Overrides ReadOnly Property IsCurrentLatestVersion() As Boolean
