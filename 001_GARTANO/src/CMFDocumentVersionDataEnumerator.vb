@@ -66,8 +66,7 @@ Public Class CMFDocumentVersionDataEnumerator
   End Property
   Public Overrides ReadOnly Property Document() As MFilesAPI.ObjectVersion
     Get
-      Dim oDocumentVersionData As MFilesAPI.ObjectVersion = CType(Me.Current, MFilesAPI.ObjectVersion)
-      Return oDocumentVersionData
+      Return CType(Me.Current, MFilesAPI.ObjectVersion)
     End Get
   End Property
   Public Overrides Function GetDocumentFilesEnumerator() As CMFDocumentFileEnumerator
@@ -103,8 +102,7 @@ Public Class CMFDocumentVersionDataEnumerator
   End Function
   Public Overrides ReadOnly Property IsDocument() As Boolean
     Get
-      Dim bValue As Boolean = True
-      Return bValue
+      Return True
     End Get
   End Property
   Public Overrides ReadOnly Property IsCurrentLatestVersion() As Boolean
