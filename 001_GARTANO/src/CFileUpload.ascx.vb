@@ -33,7 +33,7 @@ Partial Public Class FileUpload
         m_lblMessage.EnableViewState = False
         m_lblMessage.CssClass = "MFText"
 
-        Me.m_btnAddFile.Text = Helper.LoadResourceString(0, 26395, False) ' RES: Add The Files
+        Me.m_btnAddFile.Text = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_ADD_FILE, False) ' RES: Add The Files
 
         Dim iNewUploadedFileCount As Integer = 0
         Dim iAssociatedFileCount As Integer = 0
@@ -93,7 +93,7 @@ Partial Public Class FileUpload
         Me.m_panelFileUpload.Controls.Add(oFile)
 
         If Me.WorkingMode = enumWorkingMode.ewmReplace And Not IsNothing(oUploadedFileEntry) Then
-            Dim szMessage As String = Helper.LoadResourceString(0, 26384, False)  'RES: The file %s will be replaced.
+            Dim szMessage As String = Helper.LoadResourceString(0, IDS_WEB_REPLACE_FILE_X_HELP_TEXT, False)  'RES: The file %s will be replaced.
             ' The resource uses a C-style %s placeholder, so it becomes {0} for String.Format. For
             ' example, "The file %s will be replaced." becomes "The file {0} will be replaced."
             szMessage = szMessage.Replace("%s", "{0}")
@@ -132,11 +132,11 @@ Partial Public Class FileUpload
 
         If Me.WorkingMode = enumWorkingMode.ewmReplace Then
 
-            m_btnOK.Text = Helper.LoadResourceString(0, 26122, False) ' RES: Upload File
+            m_btnOK.Text = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_UPLOAD, False) ' RES: Upload File
             m_btnOK.CssClass = "MFFileUploadUploadButton"
 
 
-            m_btnCancel.Text = Helper.LoadResourceString(0, 26134, False) ' RES: Cancel
+            m_btnCancel.Text = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False) ' RES: Cancel
 
             ' OK posts the chosen file together with the current counter. The next Page_Load
             ' uploads it, and then m_btnOK_Click returns to Normal mode.
@@ -150,10 +150,10 @@ Partial Public Class FileUpload
 
         ElseIf Me.WorkingMode = enumWorkingMode.ewmAdd Then
 
-            m_btnOK.Text = Helper.LoadResourceString(0, 26122, False) ' RES: Upload File
+            m_btnOK.Text = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_UPLOAD, False) ' RES: Upload File
             m_btnOK.CssClass = "MFFileUploadUploadButton"
 
-            m_btnCancel.Text = Helper.LoadResourceString(0, 26134, False) ' RES: Cancel
+            m_btnCancel.Text = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False) ' RES: Cancel
 
             m_btnOK.PostBackUrl = szBaseFilePath & "?uploadfile=1&commandcounter=" & CStr(Me.CommandCounter)
             m_panelFileUpload.Visible = True
@@ -162,7 +162,7 @@ Partial Public Class FileUpload
             Me.m_panelUploadedNewFiles.Visible = False
             Me.m_btnAddFile.Visible = False
 
-            Dim szMessage As String = Helper.LoadResourceString(0, 26392, False)  'RES: To add files select the file and press 'Upload File'.
+            Dim szMessage As String = Helper.LoadResourceString(0, IDS_WEB_ADD_FILE_HELP_TEXT, False)  'RES: To add files select the file and press 'Upload File'.
             Me.m_lblMessage.Text = szMessage
             Me.m_lblMessage.Visible = True
         Else
@@ -181,7 +181,7 @@ Partial Public Class FileUpload
             Me.m_btnAddFile.Visible = Me.AddFileButtonVisible
 
             If Me.UploadedFiles.Count = 0 Then
-                Me.m_lblMessage.Text = Helper.LoadResourceString(0, 26243, False)  'No files uploaded
+                Me.m_lblMessage.Text = Helper.LoadResourceString(0, IDS_WEB_NO_UPLOADED_FILES, False)  'No files uploaded
                 Me.m_lblMessage.Visible = True
             Else
                 Me.m_lblMessage.Visible = False
@@ -376,7 +376,7 @@ Partial Public Class FileUpload
         oTR = New TableRow
         oTR.CssClass = "MFFileUploadUploadedFileInformationTableRow"
 
-        szLabel = Helper.LoadResourceString(0, 26393, False)  'RES: Last modified:
+        szLabel = Helper.LoadResourceString(0, IDS_WEB_LAST_MODIFIED, False)  'RES: Last modified:
         Dim ctlCurrentLabel As Control
         szID = "lbl_filename_lastmodified_" & iIndex
         ctlCurrentLabel = Me.CreateUploadedInfoLabel(szLabel, szID)
@@ -393,7 +393,7 @@ Partial Public Class FileUpload
         oTR = New TableRow
         oTR.CssClass = "MFFileUploadUploadedFileInformationTableRow"
 
-        szLabel = Helper.LoadResourceString(0, 26394, False)  'RES: Size:
+        szLabel = Helper.LoadResourceString(0, IDS_WEB_FILE_SIZE, False)  'RES: Size:
 
         'lbl_filename_filesize_
         Dim ctlSizeLabel As Control
@@ -418,7 +418,7 @@ Partial Public Class FileUpload
         If oUploadedFile.AssociatedWithObjectFile Then
             If Me.RemoveExistingFiles Then
                 ctlDelete = New LinkButton
-                ctlDelete.Text = Helper.LoadResourceString(0, 27036, False)  'RES: Remove
+                ctlDelete.Text = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_REMOVE, False)  'RES: Remove
                 ctlDelete.CommandName = CStr(iIndex)
                 ctlDelete.CssClass = "MFFileUploadRemoveLinkButton"
                 ctlDelete.EnableViewState = False
@@ -434,7 +434,7 @@ Partial Public Class FileUpload
 
 
             ctlReplace = New LinkButton
-            ctlReplace.Text = Helper.LoadResourceString(0, 26385, False)  'RES: Replace
+            ctlReplace.Text = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_REPLACE, False)  'RES: Replace
             ctlReplace.CommandName = CStr(iIndex)
             ctlReplace.CssClass = "MFFileUploadReplaceLinkButton"
             ctlReplace.EnableViewState = False
@@ -448,7 +448,7 @@ Partial Public Class FileUpload
         Else
             'delete link
             ctlDelete = New LinkButton
-            ctlDelete.Text = Helper.LoadResourceString(0, 27036, False) ' RES: Remove
+            ctlDelete.Text = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_REMOVE, False) ' RES: Remove
             ctlDelete.CommandName = CStr(iIndex)
             ctlDelete.CssClass = "MFFileUploadRemoveLinkButton"
             ctlDelete.EnableViewState = False
@@ -553,7 +553,7 @@ Partial Public Class FileUpload
                 End If
                 If Not bResult Then
                     ' An unexpected error occurred
-                    Me.ErrorMessage = Helper.LoadResourceString(0, 26380, False)
+                    Me.ErrorMessage = Helper.LoadResourceString(0, IDS_WEB_MSG_FILE_ALREADY_EXISTS, False)
                     Exit For
                 End If
 

@@ -26,8 +26,8 @@ Partial Public Class ModifyFiles
         VerifyLoggedOn(Response, Session)
 
         'load the language resources
-        resTitle = LoadResourceString(0, 26390, False)
-        m_lblModifyFiles.Text = LoadResourceString(0, 26391, False)
+        resTitle = LoadResourceString(0, IDS_WEB_DLGTITLE_MODIFY_FILES, False)
+        m_lblModifyFiles.Text = LoadResourceString(0, IDS_WEB_MSG_SELECT_FILES_FOR_OBJECT, False)
 
         If IsPostBack = False Then
             m_FileUpload.UploadedFiles.Clear() 'clear this collection from the previous session
@@ -60,8 +60,8 @@ Partial Public Class ModifyFiles
         If String.IsNullOrEmpty(szErr) = False Then
             g_szErr = szErr
         End If
-        m_FileUpload.OkButtonText = LoadResourceString(0, 26154, False)
-        m_FileUpload.CancelButtonText = LoadResourceString(0, 26134, False)
+        m_FileUpload.OkButtonText = LoadResourceString(0, IDS_WEB_BTNTITLE_OK, False)
+        m_FileUpload.CancelButtonText = LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False)
     End Sub
 
     Protected Sub m_FileUpload_Cancel(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_FileUpload.Cancel

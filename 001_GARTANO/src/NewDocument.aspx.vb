@@ -22,8 +22,8 @@ Partial Public Class NewDocument
         VerifyLoggedOn(Response, Session)
 
         'load the language resources
-        resTitle = LoadResourceString(0, 26147, False)
-        m_lblIntroduction.Text = LoadResourceString(0, 26379, False)
+        resTitle = LoadResourceString(0, IDS_WEB_BTNTITLE_NEW_DOCUMENT, False)
+        m_lblIntroduction.Text = LoadResourceString(0, IDS_WEB_MSG_NEW_DOCUMENT_UPLOAD_INTRO, False)
 
         If IsPostBack = False Then
             m_FileUpload.UploadedFiles.Clear() 'clear this collection from the previous session
@@ -48,11 +48,11 @@ Partial Public Class NewDocument
 
         ' The OK caption depends on whether any file has been uploaded yet.
         If m_FileUpload.UploadedFiles.Count > 0 Then
-            m_FileUpload.OkButtonText = LoadResourceString(0, 26154, False)
+            m_FileUpload.OkButtonText = LoadResourceString(0, IDS_WEB_BTNTITLE_OK, False)
         Else
-            m_FileUpload.OkButtonText = LoadResourceString(0, 26121, False)
+            m_FileUpload.OkButtonText = LoadResourceString(0, IDS_WEB_BTNTITLE_SKIP, False)
         End If
-        m_FileUpload.CancelButtonText = LoadResourceString(0, 26134, False)
+        m_FileUpload.CancelButtonText = LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False)
     End Sub
 
     Protected Sub m_FileUpload_OK(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_FileUpload.OK

@@ -20,8 +20,8 @@ Partial Public Class checkin
         Response.Expires = -200000
         VerifyLoggedOn(Response, Session)
 
-        resTitle = LoadResourceString(0, 26382, False)
-        Me.m_lblSelectFiles.Text = LoadResourceString(0, 26391, False)
+        resTitle = LoadResourceString(0, IDS_WEB_DLGTITLE_CHECKIN, False)
+        Me.m_lblSelectFiles.Text = LoadResourceString(0, IDS_WEB_MSG_SELECT_FILES_FOR_OBJECT, False)
 
         ' Files are loaded only on the first request. Postbacks keep the list the user has edited
         ' since.
@@ -50,8 +50,8 @@ Partial Public Class checkin
         If Not String.IsNullOrEmpty(szErr) Then
             Me.g_szErr = szErr
         End If
-        m_FileUpload.OkButtonText = LoadResourceString(0, 26383, False)
-        m_FileUpload.CancelButtonText = LoadResourceString(0, 26134, False)
+        m_FileUpload.OkButtonText = LoadResourceString(0, IDS_WEB_BTNTITLE_CHECK_IN, False)
+        m_FileUpload.CancelButtonText = LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False)
     End Sub
     Public ReadOnly Property Vault() As Vault
         Get

@@ -217,7 +217,7 @@ Public Class editdocprops
 
         Dim oClass As CMFClass
         If GetDocProps().IsObjectTypeDocument Then
-            Dim szTitle As String = LoadResourceString(0, 26147, False)
+            Dim szTitle As String = LoadResourceString(0, IDS_WEB_BTNTITLE_NEW_DOCUMENT, False)
             resTitle = szTitle
         Else
             Dim szSingularObjectType As String = GetDocProps().GetSingularObjectTypeName()
@@ -250,7 +250,7 @@ Public Class editdocprops
             ' prop_100 items are built only on the first load and then persist across postbacks.
             ' The ViewState flag keeps this extra item from being added again on every postback.
             If Not HiddenClassAvailable Then
-                prop_100.Items.Add(New ListItem(LoadResourceString(0, 26991, False), oClass.ID))
+                prop_100.Items.Add(New ListItem(LoadResourceString(0, IDS_WEB_VALUE_LIST_ITEM_HIDDEN, False), oClass.ID))
                 HiddenClassAvailable = True
                 HiddenClassID = oClass.ID
             End If
@@ -260,7 +260,7 @@ Public Class editdocprops
                 ' When we load all the available classes, we do not fetch any deleted classes. This allows us to change
                 ' the class for a property on-line while we can still inform the user that this class has been deleted.
                 If Not DeletedClassAvailable Then
-                    Dim szSuffix As String = LoadResourceString(0, 27049, False)
+                    Dim szSuffix As String = LoadResourceString(0, IDS_DELETED, False)
                     Dim szName As String = oClass.Name & " " & szSuffix
                     prop_100.Items.Add(New ListItem(szName, oClass.ID))
                     DeletedClassAvailable = True
@@ -310,8 +310,8 @@ Public Class editdocprops
         literal_permissions.Text = LoadResourceString(0, 26170, False)
         literal_workflow.Text = LoadResourceString(0, 27043, False)
 
-        button_cancel.Text = LoadResourceString(0, 26134, False)
-        button_ok.Text = LoadResourceString(0, 26154, False)
+        button_cancel.Text = LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False)
+        button_ok.Text = LoadResourceString(0, IDS_WEB_BTNTITLE_OK, False)
 
         resSfd = LoadResourceString(0, 26152, False)
         resMfd = LoadResourceString(0, 26151, False)
@@ -322,8 +322,8 @@ Public Class editdocprops
         resFieldValueInvalid = LoadResourceString(0, 26158, False)
         resIllegalWorkflow = LoadResourceString(0, 27048, False)
         resNewValue = LoadResourceString(0, 26161, False)
-        resCustom = LoadResourceString(0, 26171, False)
-        m_cboxCheckinImmediately.Text = LoadResourceString(0, 26378, False)
+        resCustom = LoadResourceString(0, IDS_WEB_LISITEM_CUSTOM, False)
+        m_cboxCheckinImmediately.Text = LoadResourceString(0, IDS_WEB_BTNTITLE_CHECKIN_IMMEDIATELY, False)
     End Sub
 
     Private Sub MFCreateHiddenControlForPropertiesID()
@@ -627,7 +627,7 @@ Public Class editdocprops
                 ' rights to see the custom template, but the custom template has been applied
                 ' to the document.
 
-                Dim szItemName As String = LoadResourceString(0, 26171, False)
+                Dim szItemName As String = LoadResourceString(0, IDS_WEB_LISITEM_CUSTOM, False)
 
                 ctrlDropDown.Items.Add(New ListItem(szItemName, "custom"))
                 ctrlDropDown.SelectedValue = "custom"
@@ -817,7 +817,7 @@ FoundClass:
             m_phSourceFiles.Controls.Clear()
 
             Dim oLabel As New Label
-            oLabel.Text = LoadResourceString(0, 26381, False)
+            oLabel.Text = LoadResourceString(0, IDS_WEB_TITLE_SOURCE_FILES, False)
             oLabel.CssClass = "MFText"
             m_phSourceFiles.Controls.Add(oLabel)
 

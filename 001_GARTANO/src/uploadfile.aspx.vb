@@ -49,7 +49,7 @@ Public Class uploadfile
         btnUpdate.Text = LoadResourceString(0, 26133, False)
 
         '26134; Cancel
-        resCancel = LoadResourceString(0, 26134, False)
+        resCancel = LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False)
 
         '26138; File that you want to upload is empty. Please choose another file.
         resFileSizeZero = LoadResourceString(0, 26138, False)
