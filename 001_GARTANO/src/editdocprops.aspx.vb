@@ -401,14 +401,14 @@ Public Class editdocprops
     End Sub
 
     Private Sub MFAddDynamicControls(ByRef oPlaceholder As PlaceHolder, ByRef oVault As MFilesAPI.Vault)
-        Dim bIsCustomClassWithNameDefinedAndNewDocument As Boolean = False
+        Dim bIsCustomClassWithNameDefined As Boolean = False
         Dim i As Integer
         Dim oClass As CMFClass
 
         oClass = GetDocProps().GetClass()
         If oClass.Valid Then
             If oClass.NamePropertyDef <> 0 Then
-                bIsCustomClassWithNameDefinedAndNewDocument = True
+                bIsCustomClassWithNameDefined = True
             End If
         End If
 
@@ -433,7 +433,7 @@ Public Class editdocprops
             ' Need to ignore all display only properties
             ' e.g. added, modified, created, deadline date field that is updated when assignment is closed etc...
             ' All display only properties have a null property update type
-            If oProp.GetUpdateType() = MFilesAPI.MFUpdateType.MFUpdateTypeNone And Not oProp.GetPropDefID() = PROPERTY_CLASS And Not oProp.GetPropDefID() = PROPERTY_ASSIGNMENT_DESCRIPTION And Not oProp.GetPropDefID() = PROPERTY_DEADLINE And Not oProp.GetPropDefID() = PROPERTY_MONITORED_BY And Not oProp.GetPropDefID() = PROPERTY_ASSIGNED_TO And Not oProp.GetPropDefID() = PROPERTY_WORKFLOW And Not oProp.GetPropDefID() = 39 And Not oProp.GetPropDefID() = PROPERTY_MARKED_AS_COMPLETED_BY And (Not bIsCustomClassWithNameDefinedAndNewDocument Or Not oProp.GetPropDefID() = PROPERTY_TITLE) Then
+            If oProp.GetUpdateType() = MFilesAPI.MFUpdateType.MFUpdateTypeNone And Not oProp.GetPropDefID() = PROPERTY_CLASS And Not oProp.GetPropDefID() = PROPERTY_ASSIGNMENT_DESCRIPTION And Not oProp.GetPropDefID() = PROPERTY_DEADLINE And Not oProp.GetPropDefID() = PROPERTY_MONITORED_BY And Not oProp.GetPropDefID() = PROPERTY_ASSIGNED_TO And Not oProp.GetPropDefID() = PROPERTY_WORKFLOW And Not oProp.GetPropDefID() = PROPERTY_WORKFLOW_STATE And Not oProp.GetPropDefID() = PROPERTY_MARKED_AS_COMPLETED_BY And (Not bIsCustomClassWithNameDefined Or Not oProp.GetPropDefID() = PROPERTY_TITLE) Then
 
                 Dim newTr As New TableRow
 
@@ -718,8 +718,8 @@ Public Class editdocprops
         End If
 
         If Not IsNothing(aryClassGroups) Then
-            Dim e As New MFDocClassGroupComparer
-            Array.Sort(aryClassGroups, 0, UBound(aryClassGroups) + 1, e)
+            Dim oComparer As New MFDocClassGroupComparer
+            Array.Sort(aryClassGroups, 0, UBound(aryClassGroups) + 1, oComparer)
         End If
 
         ' <option value="-1">Choose class...</option>
@@ -728,12 +728,12 @@ Public Class editdocprops
             ctrlDropDown.Items.Add(New ListItem("", ""))
         End If
 
-        Dim i2 As Integer
+        Dim iGroup As Integer
         ' Add to dictionary, delete from dictionary
         Dim dicTempClasses As New Helper.MFDictionary
         Dim iClassID As Integer
         ' Fill dictionary
-        i2 = 0
+        iGroup = 0
         For Each oClass As MFilesAPI.ObjectClass In oClasses
             dicTempClasses.Add(CStr(oClass.ID), oClass.ID)
         Next
@@ -741,13 +741,13 @@ Public Class editdocprops
         Dim bObjectAdded As Boolean = False
         ' Fill list
         If Not IsNothing(aryClassGroups) Then
-            For i2 = 0 To UBound(aryClassGroups)
-                Dim szGroupName As String = aryClassGroups(i2).Name
+            For iGroup = 0 To UBound(aryClassGroups)
+                Dim szGroupName As String = aryClassGroups(iGroup).Name
 
                 ctrlDropDown.Items.Add(New ListItem(szGroupName, ""))
                 bObjectAdded = True
 
-                Dim oClassGroupMemberIDs As MFilesAPI.IDs = aryClassGroups(i2).Members
+                Dim oClassGroupMemberIDs As MFilesAPI.IDs = aryClassGroups(iGroup).Members
                 Dim oClassGroupMemberID As Integer
                 For Each oClassGroupMemberID In oClassGroupMemberIDs
                     ' Löydää
@@ -764,10 +764,10 @@ Public Class editdocprops
 FoundClass:
                 Next
                 ' A separator goes between groups but not after the last one.
-                If i2 <> UBound(aryClassGroups) Then ' jos ei ole viimeinen
+                If iGroup <> UBound(aryClassGroups) Then ' jos ei ole viimeinen
                     ctrlDropDown.Items.Add(New ListItem(cSeparator, ""))
                 End If
-            Next i2
+            Next iGroup
         End If
 
         Dim bEmptyOptionCreated As Boolean = False
@@ -891,13 +891,13 @@ FoundClass:
             ' afterwards.
             oObjectVersionAndProperties = oVault.ObjectOperations.CreateNewObjectEx(iObjectType, oVaultClientProperties, oSourceObjectFiles, False, False, oAcl)
             If bIsSingleFile = True Then
-                Dim szSuffix As String = ""
+                Dim szSourcePath As String = ""
                 If UploadedFiles.Count = 1 Then
-                    szSuffix = UploadedFiles.Item(0).SourcePath
+                    szSourcePath = UploadedFiles.Item(0).SourcePath
                 End If
                 ' The SFD file takes the object's title and SFD extension. The upload's SourcePath
                 ' is passed only when exactly one file was uploaded.
-                Dim oFileVer As MFilesAPI.FileVer = oVault.ObjectFileOperations.AddFile(oObjectVersionAndProperties.ObjVer, GetDocProps().GetTitle, GetDocProps().GetSfdExtension, szSuffix)
+                Dim oFileVer As MFilesAPI.FileVer = oVault.ObjectFileOperations.AddFile(oObjectVersionAndProperties.ObjVer, GetDocProps().GetTitle, GetDocProps().GetSfdExtension, szSourcePath)
                 oVault.ObjectOperations.SetSingleFileObject(oObjectVersionAndProperties.ObjVer, True)
             Else
                 Dim i As Integer
