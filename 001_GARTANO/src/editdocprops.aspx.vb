@@ -159,8 +159,7 @@ Public Class editdocprops
     ''' </summary>
     Private Function GetDocProps() As CMFProperties
         ' Uusi lisätty
-        Dim oReturnProps As CMFProperties = CType(CType(Session("dicDocProps"), Helper.MFDictionary)(CStr(g_iPropsID)), CMFProperties)
-        Return oReturnProps
+        Return CType(CType(Session("dicDocProps"), Helper.MFDictionary)(CStr(g_iPropsID)), CMFProperties)
     End Function
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -217,12 +216,10 @@ Public Class editdocprops
 
         Dim oClass As CMFClass
         If GetDocProps().IsObjectTypeDocument Then
-            Dim szTitle As String = LoadResourceString(0, IDS_WEB_BTNTITLE_NEW_DOCUMENT, False)
-            resTitle = szTitle
+            resTitle = LoadResourceString(0, IDS_WEB_BTNTITLE_NEW_DOCUMENT, False)
         Else
             Dim szSingularObjectType As String = GetDocProps().GetSingularObjectTypeName()
-            Dim szTitle As String = LoadResourceString(0, 27042, False)
-            resTitle = szTitle & " - " & szSingularObjectType
+            resTitle = LoadResourceString(0, 27042, False) & " - " & szSingularObjectType
         End If
         If Not GetDocProps().IsNewDocument Then
             resTitle = LoadResourceString(0, 26148, False) & " - " & GetDocProps().GetTitle()
@@ -1127,8 +1124,7 @@ FoundClass:
     End Property
 
     Private Function GetCurrentListingCondition() As CMFListingCondition
-        Dim oCurrentLc As CMFListingCondition = Helper.GetCurrentListingCondition(Session)
-        Return oCurrentLc
+        Return Helper.GetCurrentListingCondition(Session)
     End Function
 
 End Class
