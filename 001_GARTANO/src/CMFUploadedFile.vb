@@ -34,11 +34,11 @@ Public Class CMFUploadedFile
     ''' <summary>
     ''' 
     ''' </summary>
-    ''' <param name="objver"></param>
+    ''' <param name="oObjVer"></param>
     ''' <param name="oFile"></param>
     ''' <remarks></remarks>
-    Public Sub New(ByRef objver As ObjVer, ByRef oFile As ObjectFile)
-        m_objver = objver
+    Public Sub New(ByRef oObjVer As ObjVer, ByRef oFile As ObjectFile)
+        m_objver = oObjVer
         m_file = oFile
         m_szFileName = oFile.Title + "." + oFile.Extension
     End Sub
@@ -211,23 +211,23 @@ Public Class CMFUploadedFile
 
     Public ReadOnly Property LastModified() As String
         Get
-            Dim datImageLastWrite As New Date
+            Dim datLastWrite As New Date
             If Not IsNothing(m_fiFile) Then
                 ' The local write time wins over the vault change time. Both are UTC and are
                 ' converted to server local time, then formatted by CStr in the current
                 ' culture.
-                datImageLastWrite = m_fiFile.LastWriteTimeUtc
+                datLastWrite = m_fiFile.LastWriteTimeUtc
             Else
                 If Not IsNothing(m_file) Then
-                    datImageLastWrite = m_file.ChangeTimeUtc
+                    datLastWrite = m_file.ChangeTimeUtc
                 End If
             End If
 
             Dim result As String = ""
             ' Without either file the date keeps its empty value and the result stays empty.
-            If datImageLastWrite <> New Date Then
-                datImageLastWrite = datImageLastWrite.ToLocalTime
-                result = CStr(datImageLastWrite)
+            If datLastWrite <> New Date Then
+                datLastWrite = datLastWrite.ToLocalTime
+                result = CStr(datLastWrite)
             End If
             Return result
         End Get

@@ -56,8 +56,8 @@ Public Class CMFUploadedFiles
         Dim bFound As Boolean = False
         ' Names must be unique within the set. A second file with the same name is not saved,
         ' and the method returns False.
-        For Each File As CMFUploadedFile In m_arrUploadedFiles
-            If File.FileName = szShortFileName Then
+        For Each oUploadedFile As CMFUploadedFile In m_arrUploadedFiles
+            If oUploadedFile.FileName = szShortFileName Then
                 bFound = True
                 Exit For
             End If
@@ -102,8 +102,8 @@ Public Class CMFUploadedFiles
         End If
 
         Dim bFound As Boolean = False
-        For Each File As CMFUploadedFile In m_arrUploadedFiles
-            If File.FileName = szFileName Then
+        For Each oUploadedFile As CMFUploadedFile In m_arrUploadedFiles
+            If oUploadedFile.FileName = szFileName Then
                 bFound = True
                 Exit For
             End If
@@ -142,10 +142,10 @@ Public Class CMFUploadedFiles
         ' Fields exist, so now add the file.
         Dim bFound As Boolean = False
         Dim iFileIndex As Integer = 0
-        For Each File As CMFUploadedFile In m_arrUploadedFiles
+        For Each oUploadedFile As CMFUploadedFile In m_arrUploadedFiles
             ' The entry keeps its title and takes the upload's extension; that name must be free.
             ' The entry being replaced is skipped, so keeping its own current name is allowed.
-            If File.FileName = m_arrUploadedFiles(iIndex).Title + "." + Helper.ExtractExtensionFromFileName(szShortFileName) And iFileIndex <> iIndex Then
+            If oUploadedFile.FileName = m_arrUploadedFiles(iIndex).Title + "." + Helper.ExtractExtensionFromFileName(szShortFileName) And iFileIndex <> iIndex Then
                 bFound = True
                 Exit For
             End If
@@ -175,8 +175,8 @@ Public Class CMFUploadedFiles
             Err.Raise(514, "No HTTP context available.")
         End If
 
-        For Each File As CMFUploadedFile In m_arrUploadedFiles
-            File.Delete()
+        For Each oUploadedFile As CMFUploadedFile In m_arrUploadedFiles
+            oUploadedFile.Delete()
         Next
 
         m_arrUploadedFiles.Clear()
@@ -271,11 +271,11 @@ Public Class CMFUploadedFiles
         'if we hit a session _application_start event, make sure to reset the upload dir
         'application var to a fresh temporary directory (so that we stay away from any possible
         'conflicts with other modules upload dir application var
-        Dim rpVersion As String = CStr(app("Version"))
+        Dim szVersion As String = CStr(app("Version"))
         ' Dots in the "Version" value become underscores in the folder name. Any existing
         ' folder for the same version is wiped, discarding uploads left from an earlier run.
-        rpVersion = rpVersion.Replace(".", "_")
-        szRootDirectory = Path.GetTempPath & "MFUpload_" & rpVersion
+        szVersion = szVersion.Replace(".", "_")
+        szRootDirectory = Path.GetTempPath & "MFUpload_" & szVersion
         If Directory.Exists(szRootDirectory) = True Then
             Directory.Delete(szRootDirectory, True)
         End If
