@@ -36,8 +36,8 @@ Partial Public Class ModifyFiles
             Dim oObjVer As ObjVer = New ObjVer
             ' The object version is read from the query string only on the first request and kept
             ' in view state afterwards, so postbacks don't need it again.
-            Dim szTemp As String = Request.QueryString("objver")
-            oObjVer.Unserialize(UnserializeByteArray(szTemp))
+            Dim szObjVer As String = Request.QueryString("objver")
+            oObjVer.Unserialize(UnserializeByteArray(szObjVer))
             Me.ObjVer = oObjVer
 
             'fill the file list
@@ -73,10 +73,10 @@ Partial Public Class ModifyFiles
 
     Protected Sub m_FileUpload_OK(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_FileUpload.OK
         'if the user deleted any files, we should remove it now.
-        Dim FileVer As FileVer
+        Dim oFileVer As FileVer
         ' Removals are applied first, against the object version stored at page load.
-        For Each FileVer In m_FileUpload.UploadedFiles.DeletedAssociatedFiles
-            Vault.ObjectFileOperations.RemoveFile(ObjVer, FileVer)
+        For Each oFileVer In m_FileUpload.UploadedFiles.DeletedAssociatedFiles
+            Vault.ObjectFileOperations.RemoveFile(ObjVer, oFileVer)
         Next
 
         'if the user uploaded upgraded any files, add the source files to the object
@@ -99,10 +99,10 @@ Partial Public Class ModifyFiles
             End If
         Next
 
-        Dim ObjectVersion As ObjectVersion
+        Dim oObjectVersion As ObjectVersion
         ' Object info is read after all file changes so the listing is updated with the result.
-        ObjectVersion = Vault.ObjectOperations.GetObjectInfo(ObjVer, True, False)
-        GetCurrentListingCondition.OnAfterObjectOperation(CMFListingCondition.enumObjectOperation.eooModifyFiles, ObjectVersion)
+        oObjectVersion = Vault.ObjectOperations.GetObjectInfo(ObjVer, True, False)
+        GetCurrentListingCondition.OnAfterObjectOperation(CMFListingCondition.enumObjectOperation.eooModifyFiles, oObjectVersion)
 
         ' Cleared so the next opening of the page starts with an empty list.
         m_FileUpload.UploadedFiles.Clear()
