@@ -15,7 +15,7 @@ Partial Public Class checkin
         Dim collFiles As ObjectFiles
         Dim oObjVer As ObjVer
         Dim oFile As ObjectFile
-        Dim szObjLong As String
+        Dim szObjVer As String
 
         Response.Expires = -200000
         VerifyLoggedOn(Response, Session)
@@ -30,8 +30,8 @@ Partial Public Class checkin
             Me.m_FileUpload.UploadedFiles.Clear()
 
             oObjVer = New ObjVer()
-            szObjLong = Request.QueryString("objver")
-            oObjVer.Unserialize(UnserializeByteArray(szObjLong))
+            szObjVer = Request.QueryString("objver")
+            oObjVer.Unserialize(UnserializeByteArray(szObjVer))
             ' Kept in ViewState so the OK and Cancel postbacks work on the same version without
             ' reading the query string again.
             Me.ObjVer = oObjVer
@@ -67,7 +67,6 @@ Partial Public Class checkin
     End Sub
 
     Protected Sub m_FileUpload_OK(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_FileUpload.OK
-        Dim oObjVerOp As ObjVer
         Dim i As Integer
         Dim oFileData As CMFUploadedFile
 
@@ -95,10 +94,9 @@ Partial Public Class checkin
                     oFileData.SourcePath)
             End If
         Next
-        oObjVerOp = Me.ObjVer
         ' Check-in runs only after every upload, rename and add, so the new version includes all
         ' of them.
-        oCheckedInData = Me.Vault.ObjectOperations.CheckIn(oObjVerOp)
+        oCheckedInData = Me.Vault.ObjectOperations.CheckIn(Me.ObjVer)
         Me.GetCurrentListingCondition.OnAfterObjectOperation( _
             CMFListingCondition.enumObjectOperation.eooCheckIn, oCheckedInData)
 
