@@ -85,8 +85,8 @@ Public Class uploadfile
         'File size to upload to server once
         Dim nBlockSize As Integer = (15 * 64 * 1024) '15 times 64 kB... whatever
 
-        Dim bReturn As Boolean
-        bReturn = False
+        Dim bBlockSent As Boolean
+        bBlockSent = False
 
         'Actual file size to upload
         Dim nActualTransactionSize As Long
@@ -105,14 +105,14 @@ Public Class uploadfile
 
             ReDim Preserve bytesSourceToUpload(nCurrentBlockSize - 1)
 
-            If nCurrentBlockSize = 0 And bReturn = True Then
+            If nCurrentBlockSize = 0 And bBlockSent = True Then
                 Exit Do
             End If
 
 
             oVault.ObjectFileOperations.UploadFileBlock(uploadID, lFileSize, nActualTransactionSize, bytesSourceToUpload)
 
-            bReturn = True
+            bBlockSent = True
 
             If nCurrentBlockSize = 0 Then
                 Exit Do
