@@ -112,8 +112,7 @@ Partial Public Class ModifyFiles
 
     Private ReadOnly Property Vault() As MFilesAPI.Vault
         Get
-            Dim oVault As Vault = Session.Item("oVault")
-            Return oVault
+            Return Session.Item("oVault")
         End Get
     End Property
 
