@@ -173,10 +173,10 @@ Public Class docprops
         Dim bAdd As Boolean
         bAdd = False
 
-        If (iPropertyDefID = 21 Or _
+        If (iPropertyDefID = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefLastModified Or _
             iPropertyDefID = 23 Or _
-            iPropertyDefID = 20 Or _
-            iPropertyDefID = 25 Or _
+            iPropertyDefID = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefCreated Or _
+            iPropertyDefID = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefCreatedBy Or _
         Helper.IsWorkflowRelatedProperty(iPropertyDefID) = True) Then
             bAdd = True
         End If
@@ -192,7 +192,7 @@ Public Class docprops
         Dim bAdd As Boolean
         bAdd = False
 
-        If (iPropertyDefID = 20 Or iPropertyDefID = 25) Then
+        If (iPropertyDefID = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefCreated Or iPropertyDefID = MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefCreatedBy) Then
             bAdd = True
         End If
 

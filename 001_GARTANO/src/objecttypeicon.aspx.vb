@@ -17,8 +17,8 @@ Public Class objecttypeicon
             Dim iObjType As Integer = CInt(Request.QueryString.Item("objtype"))
             m_objtype = Vault.ObjectTypeOperations.GetObjectType(iObjType)
             ' Icons of these object types can be cached half a day.
-            If iObjType = 0 _
-                Or iObjType = 9 Then
+            If iObjType = MFilesAPI.MFBuiltInObjectType.MFBuiltInObjectTypeDocument _
+                Or iObjType = MFilesAPI.MFBuiltInObjectType.MFBuiltInObjectTypeDocumentCollection Then
                 ' 43200 seconds is 12 hours.
                 nSeconds = 43200
             End If
