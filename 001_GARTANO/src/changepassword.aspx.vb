@@ -46,8 +46,8 @@ Public Class changepassword
         resOldPassword = LoadResourceString(0, 27053, False)
         resNewPassword = LoadResourceString(0, 27054, False)
         resConfirmNewPassword = LoadResourceString(0, 27055, False)
-        resOK = LoadResourceString(0, 26154, False)
-        resCancel = LoadResourceString(0, 26134, False)
+        resOK = LoadResourceString(0, IDS_WEB_BTNTITLE_OK, False)
+        resCancel = LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False)
         resPasswordsDoesNotMatch = LoadResourceString(0, 26555, False)
 
         btnOk.Text = resOK
@@ -65,7 +65,7 @@ Public Class changepassword
 
         ' Permission is checked again on every click, not only when the page loads.
         If Not IsChangingPasswordAllowed(Session) Then
-            m_szErrorMessage = LoadResourceString(0, 26388, False)
+            m_szErrorMessage = LoadResourceString(0, IDS_WEB_MSG_CHANGING_PASSWORD_NOT_ALLOWED, False)
             Return
         End If
 

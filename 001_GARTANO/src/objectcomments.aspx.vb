@@ -53,8 +53,8 @@ Public Class objectcomments
         resDialogTitle = LoadResourceString(0, 27028, False)
         resComment = LoadResourceString(0, 27029, False)
         resCommentHistory = LoadResourceString(0, 27030, False)
-        resCancel = LoadResourceString(0, 26134, False)
-        btnSubmit.Text = LoadResourceString(0, 26154, False)
+        resCancel = LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False)
+        btnSubmit.Text = LoadResourceString(0, IDS_WEB_BTNTITLE_OK, False)
 
         Dim oVault As Vault = DirectCast(Session.Item("oVault"), MFilesAPI.Vault)
         ' The object version arrives serialized in the "objver" query string value.

@@ -47,9 +47,9 @@ Public Class objectmonitoring
 
         resDialogTitle = LoadResourceString(0, 27045, False)
         resAdd = LoadResourceString(0, 26164, False)
-        resRemove = LoadResourceString(0, 27036, False)
-        resOK = LoadResourceString(0, 26154, False)
-        resCancel = LoadResourceString(0, 26134, False)
+        resRemove = LoadResourceString(0, IDS_WEB_BTNTITLE_REMOVE, False)
+        resOK = LoadResourceString(0, IDS_WEB_BTNTITLE_OK, False)
+        resCancel = LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False)
         resMonitoredBy = LoadResourceString(0, 27046, False)
         resHelpText = LoadResourceString(0, 26226, False)
 
@@ -60,7 +60,7 @@ Public Class objectmonitoring
         Dim oUsers As KeyNamePairs = oVault.UserOperations.GetUserList()
 
         m_szMonitoring = ""
-        Dim szNoneText As String = LoadResourceString(0, 26991, False)
+        Dim szHiddenText As String = LoadResourceString(0, IDS_WEB_VALUE_LIST_ITEM_HIDDEN, False)
         If aszMonitoring(0) <> "" Then
             ' The outer loop walks the vault user list, so options follow that list's order and
             ' keys with no matching user produce no option. A key listed twice produces two
@@ -70,9 +70,9 @@ Public Class objectmonitoring
                 For i = 0 To UBound(aszMonitoring)
                     If aszMonitoring(i) = oUser.Key Then
                         Dim szUserName As String = oUser.Name
-                        ' A user with no name is listed with the "none" text.
+                        ' A user with no name is listed with the "(hidden)" text.
                         If String.IsNullOrEmpty(szUserName) Then
-                            szUserName = szNoneText
+                            szUserName = szHiddenText
                         End If
                         ' Key and name are HTML encoded because the option markup is built by
                         ' hand.

@@ -58,9 +58,9 @@ Public Class objectworkflow
         Me.resWorkflow = Helper.LoadResourceString(0, 27032, False)
         Me.resState = Helper.LoadResourceString(0, 27033, False)
         Me.resComment = Helper.LoadResourceString(0, 27029, False)
-        Me.resCancel = Helper.LoadResourceString(0, 26134, False)
+        Me.resCancel = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_CANCEL, False)
 
-        btnSubmit.Text = Helper.LoadResourceString(0, 26154, False)
+        btnSubmit.Text = Helper.LoadResourceString(0, IDS_WEB_BTNTITLE_OK, False)
 
         Dim oVault As MFilesAPI.Vault = Session("oVault")
         ' Rebuilt from the query string on every request, postbacks included, because
@@ -116,9 +116,9 @@ Public Class objectworkflow
                 Dim sWorkflowName As String = oWorkflowState.Workflow.TypedValue.Value(0, 1)
                 ' the name of the workflow can be empty.. (arrggghhh)
                 If String.IsNullOrEmpty(sWorkflowName) Then
-                    sWorkflowName = Helper.LoadResourceString(0, 26991, False)
+                    sWorkflowName = Helper.LoadResourceString(0, IDS_WEB_VALUE_LIST_ITEM_HIDDEN, False)
                 ElseIf bDeleted Then
-                    sWorkflowName = sWorkflowName & " " & Helper.LoadResourceString(0, 27049, False)
+                    sWorkflowName = sWorkflowName & " " & Helper.LoadResourceString(0, IDS_DELETED, False)
                 End If
 
                 ' Kept in the session so PopulateStates, also on later workflow changes, can add
@@ -251,9 +251,9 @@ Public Class objectworkflow
                     Dim bDeleted As Boolean = oDeletedState.State.TypedValue.Value(0, 3)
                     Dim sStateName As String = oDeletedState.State.TypedValue.Value(0, 1)
                     If String.IsNullOrEmpty(sStateName) Then
-                        sStateName = Helper.LoadResourceString(0, 26991, False)
+                        sStateName = Helper.LoadResourceString(0, IDS_WEB_VALUE_LIST_ITEM_HIDDEN, False)
                     ElseIf bDeleted Then
-                        sStateName = sStateName & " " & Helper.LoadResourceString(0, 27049, False)
+                        sStateName = sStateName & " " & Helper.LoadResourceString(0, IDS_DELETED, False)
                     End If
                     Dim iSelectedState As Integer = oDeletedState.State.TypedValue.Value(0, 0)
 

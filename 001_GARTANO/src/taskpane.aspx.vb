@@ -87,7 +87,7 @@ Public Class taskpane
         resMenuShowMembers = LoadResourceString(0, 26990, False)
 
         '26397; Show sub-objects
-        resMenuShowSubObjects = LoadResourceString(0, 26397, False)
+        resMenuShowSubObjects = LoadResourceString(0, IDS_WEB_MENU_SHOW_SUBOBJECTS, False)
         '26110; Replace content with a file from disk
         resMenuReplaceWithFile = LoadResourceString(0, 26110, False)
         '26112; Convert document to Single File Document
@@ -97,7 +97,7 @@ Public Class taskpane
         '26113; Add file
         resMenuAddFile = LoadResourceString(0, 26113, False)
         '26389; Modify files
-        resMenuModifyFiles = LoadResourceString(0, 26389, False)
+        resMenuModifyFiles = LoadResourceString(0, IDS_WEB_MENU_MODIFY_FILES, False)
         '26114; Delete file
         resMenuDeleteFile = LoadResourceString(0, 26114, False)
         '26146; Edit properties
@@ -125,7 +125,7 @@ Public Class taskpane
         resMenuChangePassword = LoadResourceString(0, 27056, False)
 
         '26387; Rename file
-        resMenuRenameFile = LoadResourceString(0, 26387, False)
+        resMenuRenameFile = LoadResourceString(0, IDS_WEB_MENU_RENAME_FILE, False)
 
 
         oObjTypes = oVault.ObjectTypeOperations.GetObjectTypes()
