@@ -67,8 +67,8 @@ Public Class objectworkflow
         ' btnSubmit_Click uses it as the version to change.
         m_oObjVer.Unserialize(Helper.UnserializeByteArray((Request.QueryString("objver"))))
 
-        Dim oObjVers As MFilesAPI.ObjectVersion = oVault.ObjectOperations.GetObjectInfo(m_oObjVer, False, False)
-        Me.resDialogTitle = Me.resDialogTitle & " - " & oObjVers.Title
+        Dim oObjectVersion As MFilesAPI.ObjectVersion = oVault.ObjectOperations.GetObjectInfo(m_oObjVer, False, False)
+        Me.resDialogTitle = Me.resDialogTitle & " - " & oObjectVersion.Title
 
         ' Lists are filled only on the first load; on postback they keep the items and selections
         ' posted back, so the user's choices are not overwritten.
@@ -136,7 +136,7 @@ Public Class objectworkflow
             PopulateStates(iSelectedWorkflow, iCurrState, oVault)
 
             ' current comment
-            If oObjVers.ObjectCheckedOutToThisUser Then
+            If oObjectVersion.ObjectCheckedOutToThisUser Then
                 If Not oWorkflowState.VersionComment.TypedValue.IsNULL() And Not IsNothing(oWorkflowState.VersionComment.TypedValue.Value) Then
                     txtComment.Text = oWorkflowState.VersionComment.TypedValue.DisplayValue
                 End If
@@ -144,7 +144,7 @@ Public Class objectworkflow
         End If
 
         ' Runs on postbacks too, so Page_PreRender disables the controls on every request.
-        If oObjVers.ThisVersionLatestToThisUser = False Or oVault.ReadOnlyAccess Then
+        If oObjectVersion.ThisVersionLatestToThisUser = False Or oVault.ReadOnlyAccess Then
             m_bReadOnly = True
         End If
 
@@ -290,9 +290,7 @@ Public Class objectworkflow
     End Property
 
     Private Function GetCurrentListingCondition() As CMFListingCondition
-        Dim oCurrListingCondition As CMFListingCondition = Helper.GetCurrentListingCondition(Session)
-
-        Return oCurrListingCondition
+        Return Helper.GetCurrentListingCondition(Session)
     End Function
 
 End Class

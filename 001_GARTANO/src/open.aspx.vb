@@ -74,13 +74,13 @@ Public Class openfile
         ' Version -1 asks for the latest version.
         If oObjVer.Version = -1 Then bGetLatestVersion = True
 
-        Dim oObjVers As MFilesAPI.ObjectVersion = oVault.ObjectOperations.GetObjectInfo(oObjVer, bGetLatestVersion, False)
+        Dim oObjectVersion As MFilesAPI.ObjectVersion = oVault.ObjectOperations.GetObjectInfo(oObjVer, bGetLatestVersion, False)
 
-        Dim oMF As Helper.MFDocumentFileInformation = Helper.GetDocumentFileInfo(oObjVers, oFileVerReal.ID)
+        Dim oFileInfo As Helper.MFDocumentFileInformation = Helper.GetDocumentFileInfo(oObjectVersion, oFileVerReal.ID)
         ' The file ID and version are replaced by those found in the object version.
-        oFileVerReal.ID = oMF.FileID
-        oFileVerReal.Version = oMF.FileVer
-        Dim sFileName As String = oMF.FileName
+        oFileVerReal.ID = oFileInfo.FileID
+        oFileVerReal.Version = oFileInfo.FileVer
+        Dim sFileName As String = oFileInfo.FileName
 
         Dim lFileSize As Long = 0
         Dim lErrorCode As Object = 0
@@ -116,11 +116,11 @@ Public Class openfile
         End If
         Response.ContentType = "application/octet-stream"
 
-        Dim oList As System.Collections.SortedList
-        oList = Session.Item("mapMimeTypes")
+        Dim oMimeTypes As System.Collections.SortedList
+        oMimeTypes = Session.Item("mapMimeTypes")
 
-        If oList.ContainsKey(oMF.FileExtension) Then
-            Response.ContentType = oList.Item(oMF.FileExtension)
+        If oMimeTypes.ContainsKey(oFileInfo.FileExtension) Then
+            Response.ContentType = oMimeTypes.Item(oFileInfo.FileExtension)
         End If
 
         ' Header value is the GetFileSize result; the loop below is bounded by the download
