@@ -23,23 +23,23 @@ Partial Public Class relogin
         Response.Expires = -200000
         resLoginRequired = Helper.LoadResourceString(0, 26101, False)
         szLink = "login.aspx"
-        Dim sz As String = ""
-        sz += "<script language='javascript'>"
+        Dim szScript As String = ""
+        szScript += "<script language='javascript'>"
         ' Without a notify parameter the alert flag is on; "notify=false" or "0" turns it off.
         ' CBool throws on text that is neither a boolean nor a number.
         If Request.QueryString.Item("notify") <> "" Then
             Dim bNotify As Boolean = CBool(Request.QueryString.Item("notify"))
             If bNotify Then
-                sz += "var bAlert = new Boolean( 1 );"
+                szScript += "var bAlert = new Boolean( 1 );"
             Else
                 ' A JavaScript Boolean built from null holds false.
-                sz += "var bAlert = new Boolean( null );"
+                szScript += "var bAlert = new Boolean( null );"
             End If
         Else
-            sz += "var bAlert = new Boolean( 1 );"
+            szScript += "var bAlert = new Boolean( 1 );"
         End If
-        sz += "</script>"
-        Response.Write(sz)
+        szScript += "</script>"
+        Response.Write(szScript)
 
         If Not Request.QueryString.Item("vault") = "" Or Not Request.QueryString.Item("vaultid") = "" Then
             ' vault takes precedence over vaultid when both are given; docid and fileid are

@@ -51,7 +51,6 @@ Public Class showerror
             While Left(lLen, 1) = "0"
                 lLen = Mid(lLen, 2)
             End While
-            lLen = lLen
 
             szShortDescription = Server.HtmlEncode(Left(szErrorMessage, lLen))
             szDetailedErrorMessage = Mid(szErrorMessage, lLen + 5, Len(szErrorMessage) - lLen - 14)
@@ -64,9 +63,7 @@ Public Class showerror
             szDetailedErrorMessage = Replace(Server.HtmlEncode(szDetailedErrorMessage), vbCrLf, "<br>")
         End If
         szStack = Session("oLastErr").InnerException.StackTrace
-        Dim sz As String
-        sz = "   "
-        szStack = Replace(Server.HtmlEncode(szStack), sz, "<br>")
+        szStack = Replace(Server.HtmlEncode(szStack), "   ", "<br>")
         If Left(szStack, 4) = "<br>" Then
             szStack = Mid(szStack, 5)
         End If

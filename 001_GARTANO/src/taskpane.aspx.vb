@@ -141,20 +141,20 @@ Public Class taskpane
                 End If
 
                 If bShow = True Then
-                    Dim szSingleFileSuf As String
+                    Dim szCanHaveFiles As String
                     Dim szICONURL As String
 
                     szICONURL = "objecttypeicon.aspx?objtype=" & oObjType.ID
 
-                    szSingleFileSuf = "0"
+                    szCanHaveFiles = "0"
                     If oObjType.CanHaveFiles = True Then
-                        szSingleFileSuf = "1"
+                        szCanHaveFiles = "1"
                     End If
 
                     m_szNewObjectRows += "<tr>"
                     m_szNewObjectRows += "<td width='16px' height='16px'><img src='" & szICONURL & "' width='16' height='16' border='0'></td>"
                     m_szNewObjectRows += "<td height='16px' class='MFTaskPaneMenuItem'>" & _
-                                                         "<a href='javascript:MFNewObject(" & oObjType.ID & ", " & szSingleFileSuf & " )'>" & _
+                                                         "<a href='javascript:MFNewObject(" & oObjType.ID & ", " & szCanHaveFiles & " )'>" & _
                                                          oObjType.NameSingular & "</a></td>"
                     m_szNewObjectRows += "</tr>"
 
