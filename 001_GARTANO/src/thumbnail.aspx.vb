@@ -101,31 +101,31 @@ Public Class thumbnail
 
         Dim lLength As Long
         lLength = 0
-        Dim oByte() As Byte
-        ReDim oByte(-1) 'empty byte array to start with
+        Dim abThumbnail() As Byte
+        ReDim abThumbnail(-1) 'empty byte array to start with
 
         If Request.QueryString("imageifnothumbnailavailable") <> "" Then
-            oByte = oVault.ObjectOperations.GetThumbnailAsBytes(oObjectVersion.ObjVer, oFileVer, 128, 128, False)
-            If IsNothing(oByte) = True Then
+            abThumbnail = oVault.ObjectOperations.GetThumbnailAsBytes(oObjectVersion.ObjVer, oFileVer, 128, 128, False)
+            If IsNothing(abThumbnail) = True Then
                 If IsLocalUrl(Request.QueryString("imageifnothumbnailavailable")) Then
                     Response.Redirect(Request.QueryString("imageifnothumbnailavailable"))
                 Else
-                    oByte = oVault.ObjectOperations.GetThumbnailAsBytes(oObjectVersion.ObjVer, oFileVer, 128, 128, True) 'no error if failure
+                    abThumbnail = oVault.ObjectOperations.GetThumbnailAsBytes(oObjectVersion.ObjVer, oFileVer, 128, 128, True) 'no error if failure
                 End If
             End If
 
         Else
-            oByte = oVault.ObjectOperations.GetThumbnailAsBytes(oObjectVersion.ObjVer, oFileVer, 128, 128, True) 'no error if failure
+            abThumbnail = oVault.ObjectOperations.GetThumbnailAsBytes(oObjectVersion.ObjVer, oFileVer, 128, 128, True) 'no error if failure
         End If
 
-        lLength = oByte.GetLength(0)
+        lLength = abThumbnail.GetLength(0)
         szFilename = EncodeDocumentFileName(szFilename)
         szContentDisposition = "filename=" & szFilename
         Response.AppendHeader("Content-Disposition", szContentDisposition)
         Response.AppendHeader("Content-Length", CStr(lLength))
         Response.ContentType = "image/png"
 
-        Response.BinaryWrite(oByte)
+        Response.BinaryWrite(abThumbnail)
         Response.Flush()
         Response.End()
 
@@ -150,17 +150,17 @@ Public Class thumbnail
     End Function
 
     Private Sub SetBrowserCacheHeaders(ByVal objectversion As MFilesAPI.ObjectVersion, ByVal bIsFile As Boolean)
-        Dim bTimeLimit As Double
-        bTimeLimit = 300
+        Dim nSeconds As Double
+        nSeconds = 300
         If objectversion.SingleFile = True Or bIsFile = True Then
-            bTimeLimit = 5
+            nSeconds = 5
         End If
 
         Response.Cache.SetCacheability(HttpCacheability.Private)
-        Dim dtCurrent As DateTime
+        Dim dtExpires As DateTime
 
-        dtCurrent = System.DateTime.Now.AddSeconds(bTimeLimit)
-        Response.Cache.SetExpires(dtCurrent)
+        dtExpires = System.DateTime.Now.AddSeconds(nSeconds)
+        Response.Cache.SetExpires(dtExpires)
         Response.Cache.SetValidUntilExpires(True)
 
     End Sub
