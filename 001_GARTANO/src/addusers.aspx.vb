@@ -37,9 +37,9 @@ Public Class addusers
         Dim oVault As Vault
         Dim oUsersData As KeyNamePairs
         Dim oUserData As KeyNamePair
-        Dim bData As Boolean
+        Dim bListUser As Boolean
         Dim lIndex As Long
-        Dim arr As Array
+        Dim aszFilter As Array
 
         ' A negative expiry marks the page as already expired, so the browser fetches a fresh user
         ' list each time instead of showing a cached one.
@@ -54,27 +54,27 @@ Public Class addusers
 
         ' The filter holds colon-separated user keys that are already in the list. Those users are
         ' skipped, so only users not yet added are offered.
-        arr = Split(Request.QueryString.Item("filter"), ":")
+        aszFilter = Split(Request.QueryString.Item("filter"), ":")
 
         oUsersData = oVault.UserOperations.GetUserList()
         For Each oUserData In oUsersData
             lIndex = 0
-            bData = True
+            bListUser = True
             ' Users with an empty name are never listed.
-            If String.IsNullOrEmpty(oUserData.Name) Then bData = False
+            If String.IsNullOrEmpty(oUserData.Name) Then bListUser = False
 
-            If bData Then
-                For lIndex = 0 To UBound(arr)
+            If bListUser Then
+                For lIndex = 0 To UBound(aszFilter)
                     ' Keys are compared as text, so a filter entry must match the key's string
                     ' form exactly.
-                    If CStr(arr(lIndex)) = CStr(oUserData.Key) Then
-                        bData = False
+                    If CStr(aszFilter(lIndex)) = CStr(oUserData.Key) Then
+                        bListUser = False
                         Exit For
                     End If
                 Next
             End If
 
-            If bData Then
+            If bListUser Then
                 ' The item's value carries the user key and its text carries the name.
                 Me.listboxUsers.Items.Add(New ListItem(oUserData.Name, oUserData.Key))
             End If

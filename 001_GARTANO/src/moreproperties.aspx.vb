@@ -57,10 +57,10 @@ Partial Public Class moreproperties
         'are either the property list (createdoc.aspx or the property templade (complex view)
         'exist yet but are not required ones
 
-        Dim oNewProperty As CMFProperties
+        Dim oProps As CMFProperties
         Dim dicDocProps As MFDictionary = Session("dicDocProps")
         ' The property set must already be in the session dictionary under the propsid key.
-        oNewProperty = dicDocProps(Request.QueryString("propsid"))
+        oProps = dicDocProps(Request.QueryString("propsid"))
 
         Dim oAvailablePropertyList As New System.Collections.Generic.List(Of System.Web.UI.WebControls.ListItem)
         'iterate through the properties and if it generally makes since to list it as a possible property then
@@ -80,7 +80,7 @@ Partial Public Class moreproperties
             eUpdateType = oPropertyDef.UpdateType
 
             'if the property was added already then don't add it to the list.
-            If oNewProperty.ExistProperty(iPropertyDefId) = False Then
+            If oProps.ExistProperty(iPropertyDefId) = False Then
                 'determin if it makes since to add the current property
                 Dim bWillAddThisProperty As Boolean = False
 
