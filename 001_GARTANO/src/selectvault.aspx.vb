@@ -24,7 +24,7 @@ Partial Public Class selectvault
         ' The vault choice and any automatic login happen only on the first request; the login
         ' button posts back and is handled in btnLogIn_Click.
         If Not Page.IsPostBack Then
-            Dim vaults As VaultsOnServer = CType(Helper.GetMFilesServerApplication(Session), MFilesServerApplication).GetVaults()
+            Dim vaults As VaultsOnServer = Helper.GetMFilesServerApplication(Session).GetVaults()
             Dim szVaultGUID As String = ""
             If Not Request.QueryString.Item("vault") = "" Then
                 szVaultGUID = Request.QueryString.Item("vault")
@@ -34,9 +34,9 @@ Partial Public Class selectvault
                     ' "dicVaultIDToGUID". An id that is not in it leaves the GUID empty, and the
                     ' page goes on to the normal selection.
                     Dim vaultid As Integer = CInt(Request.QueryString.Item("vaultid"))
-                    Dim dic As IDictionary = CType(Session.Item("dicVaultIDToGUID"), IDictionary)
-                    If dic.Contains(vaultid) Then
-                        szVaultGUID = CStr(dic.Item(vaultid))
+                    Dim dicVaultIDToGUID As IDictionary = CType(Session.Item("dicVaultIDToGUID"), IDictionary)
+                    If dicVaultIDToGUID.Contains(vaultid) Then
+                        szVaultGUID = CStr(dicVaultIDToGUID.Item(vaultid))
                     End If
                 End If
             End If
