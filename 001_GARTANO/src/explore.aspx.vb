@@ -356,7 +356,6 @@ Public Class explore
     Public Function GetSerializedTypedValue(ByVal iViewLevel As Integer) As String Implements CDSSerializedTypedValue.GetSerializedTypedValue
         ' Level 2, for example, reads "tv2".
         Dim szTVKey As String = "tv" & CStr(iViewLevel)
-        Dim szTVValue As String = m_dicPageParams(szTVKey)
-        Return szTVValue
+        Return m_dicPageParams(szTVKey)
     End Function
 End Class

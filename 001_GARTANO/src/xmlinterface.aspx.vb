@@ -72,7 +72,7 @@ Public Class xmlinterface
       iObjVer = CType(Request.Form("objver"), Integer)
     End If
 
-    On Error GoTo L0
+    On Error GoTo ErrorHandler
     oVault = Nothing
     If (szTask = "login") Then
       oVault = LogIn(szUsername, szPassword, szDomain, szVault)
@@ -93,7 +93,7 @@ Public Class xmlinterface
       Properties(iObjType, iObjID, iObjVer, oVault)
     End If
 
-L0:
+ErrorHandler:
     ShowError(Err)
     On Error GoTo 0
   End Sub
