@@ -119,7 +119,7 @@ Public Class CMFListingConditionCollectionMembers
     Private m_oObjVer As MFilesAPI.ObjVer
 
     Public Sub New(ByRef oObjVer As MFilesAPI.ObjVer)
-        MyBase.New(-1)
+        MyBase.New(PSEUDO_VIEW_COLLECTION_MEMBERS)
         m_oObjVer = oObjVer
     End Sub
 
@@ -145,7 +145,7 @@ Public Class CMFListingConditionEmpty
     Inherits CMFListingCondition
 
     Public Sub New()
-        MyBase.New(-314)
+        MyBase.New(PSEUDO_VIEW_NULL)
     End Sub
 
     ''' <summary>
@@ -226,7 +226,7 @@ Public Class CMFListingConditionQuickSearch
     ''' Starts with empty previous conditions, so GetListing uses the plain string search.
     ''' </summary>
     Public Sub New(ByRef szSearchString As String, ByVal bSearchMetadata As Boolean, ByVal bSearchFileData As Boolean)
-        MyBase.New(-3)
+        MyBase.New(PSEUDO_VIEW_QUICK_SEARCH)
         m_szSearchString = szSearchString
         m_arrPreviousSearchConditions = New MFilesAPI.SearchConditions
         m_bSearchMetadata = bSearchMetadata
@@ -235,7 +235,7 @@ Public Class CMFListingConditionQuickSearch
 
     Public Sub New(ByRef szSearchString As String, ByVal bSearchMetadata As Boolean, ByVal bSearchFileData As Boolean, _
                    ByVal arrPreviousSearchConditions As MFilesAPI.SearchConditions)
-        MyBase.New(-3)
+        MyBase.New(PSEUDO_VIEW_QUICK_SEARCH)
         m_szSearchString = szSearchString
         m_bSearchMetadata = bSearchMetadata
         m_bSearchFileData = bSearchFileData
@@ -359,7 +359,7 @@ Public Class CMFListingConditionRelationships
     Private m_oObjVer As MFilesAPI.ObjVer
 
     Public Sub New(ByRef oObjVer As MFilesAPI.ObjVer)
-        MyBase.New(-4)
+        MyBase.New(PSEUDO_VIEW_RELATIONSHIPS)
         m_oObjVer = oObjVer
     End Sub
 
@@ -391,7 +391,7 @@ Public Class CMFListingConditionSearchString
     Private m_szSearchString As String
 
     Public Sub New(ByRef szSearchString As String)
-        MyBase.New(-5)
+        MyBase.New(PSEUDO_VIEW_SEARCH_STRING)
         m_szSearchString = szSearchString
     End Sub
 
@@ -414,7 +414,7 @@ Public Class CMFListingConditionShowHistory
     Private m_oObjID As MFilesAPI.ObjID
 
     Public Sub New(ByRef oObjID As MFilesAPI.ObjID)
-        MyBase.New(-6)
+        MyBase.New(PSEUDO_VIEW_SHOW_HISTORY)
         m_oObjID = oObjID
     End Sub
 
@@ -458,7 +458,7 @@ Public Class CMFListingConditionShowMFDDocumentFiles
     Private m_oDocumentVersionData As MFilesAPI.ObjectVersion
 
     Public Sub New(ByRef oObjVer As MFilesAPI.ObjVer, ByVal bShowLatest As Boolean)
-        MyBase.New(-7)
+        MyBase.New(PSEUDO_VIEW_MFD_DOCUMENT_FILES)
         m_oObjVer = oObjVer
         m_bShowLatest = bShowLatest
     End Sub
@@ -520,7 +520,7 @@ Public Class CMFListingConditionSubObjects
     Private m_iOwnerPropertyDef As Integer = -1
 
     Public Sub New(ByVal oObjVer As MFilesAPI.ObjVer, ByVal oVault As MFilesAPI.Vault)
-        MyBase.New(-8)
+        MyBase.New(PSEUDO_VIEW_SUBOBJECTS)
         m_oObjVerOwner = oObjVer
         Dim oObjType As MFilesAPI.ObjType = oVault.ObjectTypeOperations.GetObjectType(m_oObjVerOwner.Type)
         m_iOwnerPropertyDef = oObjType.OwnerPropertyDef
@@ -561,7 +561,7 @@ Public Class CMFListingConditionTraditionalFolder
     Private m_iTraditionalFolderID As Integer
 
     Public Sub New(ByVal iTraditionalFolderID As Integer)
-        MyBase.New(-9)
+        MyBase.New(PSEUDO_VIEW_TRADITIONAL_FOLDER)
         m_iTraditionalFolderID = iTraditionalFolderID
     End Sub
 
