@@ -8,9 +8,9 @@ Public Class CMFObjectFileComparer
 
        Public Sub New(ByVal iColumn As Integer, ByVal bDescending As Boolean, ByRef oDocVerData As ObjectVersion, _
                      ByRef oSession As System.Web.SessionState.HttpSessionState, _
-                     ByRef oObjectProeprties As ObjectProperties, _
+                     ByRef oObjectProperties As ObjectProperties, _
                      ByRef oListingCondition As CMFListingCondition)
-              MyBase.New(iColumn, bDescending, oSession, oObjectProeprties, oListingCondition)
+              MyBase.New(iColumn, bDescending, oSession, oObjectProperties, oListingCondition)
               ' One document version serves every file this comparer sorts.
               m_oDocVerData = oDocVerData
        End Sub

@@ -80,8 +80,8 @@ Public Class DocumentVersionComparer
         GetValueOfObject = oValue
     End Function
 
-    Public Sub New(ByVal iColumn As Integer, ByVal bDescending As Boolean, ByRef oSession As HttpSessionState, ByRef oObjectProeprties As ObjectProperties, ByRef oListingCondition As CMFListingCondition)
-        MyBase.New(iColumn, bDescending, oSession, oObjectProeprties, oListingCondition)
+    Public Sub New(ByVal iColumn As Integer, ByVal bDescending As Boolean, ByRef oSession As HttpSessionState, ByRef oObjectProperties As ObjectProperties, ByRef oListingCondition As CMFListingCondition)
+        MyBase.New(iColumn, bDescending, oSession, oObjectProperties, oListingCondition)
     End Sub
 
 End Class

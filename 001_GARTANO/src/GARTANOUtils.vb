@@ -13,7 +13,7 @@ Public MustInherit Class CMFListingComparer
     Private m_oSession As Web.SessionState.HttpSessionState
     Private m_arrDynamicColumns() As Long
     Private m_oObjectProperties As ObjectProperties
-    Private m_oCaseInsensiviteCompares As New Collections.CaseInsensitiveComparer
+    Private m_oCaseInsensitiveComparer As New Collections.CaseInsensitiveComparer
     Private m_bDescending As Boolean
     Private m_oListingCondition As CMFListingCondition
     ''' <summary>
@@ -58,7 +58,7 @@ Public MustInherit Class CMFListingComparer
     End Sub
 
     Protected Function CaseInsensitiveComparison(ByRef szLeft As String, ByRef szRight As String) As Integer
-        CaseInsensitiveComparison = Me.m_oCaseInsensiviteCompares.Compare(szLeft, szRight)
+        CaseInsensitiveComparison = Me.m_oCaseInsensitiveComparer.Compare(szLeft, szRight)
     End Function
 
     Protected ReadOnly Property Column() As Integer
