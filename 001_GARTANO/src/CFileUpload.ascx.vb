@@ -552,7 +552,7 @@ Partial Public Class FileUpload
                     Err.Raise(514, "No in upload mode.")
                 End If
                 If Not bResult Then
-                    ' An unexpected error occurred
+                    ' A file of that name is already in the list
                     Me.ErrorMessage = Helper.LoadResourceString(0, IDS_WEB_MSG_FILE_ALREADY_EXISTS, False)
                     Exit For
                 End If

@@ -136,7 +136,7 @@ Public MustInherit Class CMFProperty
     'This function do nothing but is needeed, because of class objects in collection,
     'in collectio must be objects specific to property type
     Public Overridable Sub UpdateSelectedOwnerItems()
-        'Nothing to do mere, only in class CMFPGValueLookup
+        'Nothing to do here, only in class CMFPropertyLookupBase
     End Sub
 
     ''' <summary>

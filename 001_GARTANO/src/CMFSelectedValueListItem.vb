@@ -16,7 +16,7 @@ Partial Public Class CMFSelectedValueListItem
     Public Sub New(ByRef oTypedValue As TypedValue, _
         ByVal iValueListID As Integer, _
         ByVal bHidden As Boolean)
-        ' This delegates with item ID 0.
+        ' This reads row 0.
         Me.New(0, oTypedValue, iValueListID, bHidden)
     End Sub
 
