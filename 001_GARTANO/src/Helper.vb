@@ -689,7 +689,7 @@ End Enum
 
         ' M-Files Name Condition
         oSearchExpression = New MFilesAPI.Expression
-        oSearchExpression.DataPropertyValuePropertyDef = 2
+        oSearchExpression.DataPropertyValuePropertyDef = MFilesAPI.MFValueListItemPropertyDef.MFValueListItemPropertyDefName
         ectType = MFilesAPI.MFConditionType.MFConditionTypeMatchesWildcardPattern
         oTV = New MFilesAPI.TypedValue
         oTV.SetValue(MFilesAPI.MFDataType.MFDatatypeText, szFilterString)
@@ -702,7 +702,7 @@ End Enum
 
         ' Deleted condition:
         oSearchExpression = New MFilesAPI.Expression
-        oSearchExpression.DataPropertyValuePropertyDef = 5 ' Deleted
+        oSearchExpression.DataPropertyValuePropertyDef = MFilesAPI.MFValueListItemPropertyDef.MFValueListItemPropertyDefDeleted
         ectType = MFilesAPI.MFConditionType.MFConditionTypeEqual
         oTV = New MFilesAPI.TypedValue
         oTV.SetValue(MFilesAPI.MFDataType.MFDatatypeBoolean, False)

@@ -404,7 +404,7 @@ Public Class editdocprops
 
         oClass = GetDocProps().GetClass()
         If oClass.Valid Then
-            If oClass.NamePropertyDef <> 0 Then
+            If oClass.NamePropertyDef <> MFilesAPI.MFBuiltInPropertyDef.MFBuiltInPropertyDefNameOrTitle Then
                 bIsCustomClassWithNameDefined = True
             End If
         End If
